@@ -1,0 +1,107 @@
+Imports System.Windows
+Imports System.Windows.Media
+Imports CalleTro.DigitalFactory.iPCP.Enums
+
+Public Class MonitorPointViews
+    Private _source As OperationSource
+    Public Sub New()
+
+        ' This 调用是设计器所必需的。
+        InitializeComponent()
+
+        ' 在 InitializeComponent() 调用之后添加任何初始化。
+        _source = OperationSource.AutomaticLoaded
+        initialize()
+
+    End Sub
+
+    Private Sub initialize()
+    End Sub
+
+    Private Sub cb_LedDisplayIsEnable_Checked(sender As Object, e As RoutedEventArgs)
+        If cb_LEDDisplayIsEnable.IsChecked = True Then
+            ' Turning the LED display on also turns the monitor point on, and that raises
+            ' EnableValueIsChanged through its own handler.
+            cb_MonitorPointIsEnable.IsChecked = True
+            ' This walks two levels: the StackPanels of grid_LedDisplay and their direct children.
+            ' Deeper elements are not touched.
+            For i As Integer = 0 To VisualTreeHelper.GetChildrenCount(grid_LedDisplay) - 1
+                Dim point As System.Windows.DependencyObject = VisualTreeHelper.GetChild(grid_LedDisplay, i)
+                For j As Integer = 0 To VisualTreeHelper.GetChildrenCount(point) - 1
+                    Dim subPoint As Object = VisualTreeHelper.GetChild(point, j)
+                    ' Only the LED enable checkbox stays enabled, so it can turn the fields back
+                    ' on. Because the test compares types, any other CheckBox in this grid would
+                    ' be skipped as well.
+                    If subPoint.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
+                        subPoint.IsEnabled = True
+                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBlock) Then
+                            subPoint.Foreground = New SolidColorBrush(Colors.Black)
+                        End If
+
+                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBox) Then
+                            subPoint.Foreground = New SolidColorBrush(Colors.Black)
+                        End If
+
+                        If subPoint.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
+                            subPoint.Foreground = New SolidColorBrush(Colors.Black)
+                        End If
+
+                        If subPoint.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
+                            ' mIPAddressBox takes its digit colour from mNumberColor rather than
+                            ' Foreground.
+                            subPoint.mNumberColor = New SolidColorBrush(Colors.Black)
+                        End If
+
+                    End If
+
+                Next
+            Next
+        Else
+            For i As Integer = 0 To VisualTreeHelper.GetChildrenCount(grid_LedDisplay) - 1
+                Dim point As System.Windows.DependencyObject = VisualTreeHelper.GetChild(grid_LedDisplay, i)
+                For j As Integer = 0 To VisualTreeHelper.GetChildrenCount(point) - 1
+                    Dim subPoint As Object = VisualTreeHelper.GetChild(point, j)
+                    If subPoint.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
+                        subPoint.IsEnabled = False
+                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBlock) Then
+                            subPoint.Foreground = New SolidColorBrush(Colors.Gray)
+                        End If
+
+                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBox) Then
+                            subPoint.Foreground = New SolidColorBrush(Colors.Gray)
+                        End If
+
+                        If subPoint.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
+                            subPoint.Foreground = New SolidColorBrush(Colors.Gray)
+                        End If
+
+                        If subPoint.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
+                            subPoint.mNumberColor = New SolidColorBrush(Colors.Gray)
+                        End If
+                    End If
+
+                Next
+            Next
+        End If
+    End Sub
+
+    Private Sub cb_MonitorPointIsEnable_Checked(sender As Object, e As RoutedEventArgs)
+        If cb_MonitorPointIsEnable.IsChecked = False Then
+            ' A disabled monitor point never keeps its LED display on.
+            cb_LEDDisplayIsEnable.IsChecked = False
+        End If
+        RaiseEvent EnableValueIsChanged(Me.DataContext.ID, cb_MonitorPointIsEnable.IsChecked, _source)
+        ' Only the first change after construction is reported as AutomaticLoaded and every later
+        ' one as ManualChange, so this line must stay after the RaiseEvent.
+        _source = OperationSource.ManualChange
+    End Sub
+
+
+    Private Sub tb_MonitorPointIndex_NumericChanged()
+        RaiseEvent OrderIsChanged(Me.DataContext.ID, tb_MonitorPointIndex.Text)
+    End Sub
+
+    Public Event EnableValueIsChanged(ByVal id As String, IsEnable As Boolean, ByVal source As OperationSource)
+    Public Event OrderIsChanged(ByVal id As String, index As Integer)
+
+End Class
