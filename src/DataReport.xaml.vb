@@ -91,7 +91,7 @@ Public Class DataReport
                                          Dim mValues = (From d In mDRs Select CDbl(d.ItemArray(5))).ToList
                                          ' The unit "无" is shown as an empty unit.
                                          Dim mUnit As String = If(mDRs(0).ItemArray(6) = "无", String.Empty, mDRs(0).ItemArray(6))
-                                         Dim mTimes = (From d In mDRs Select d.ItemArray(8).GetDateTimeFormats("g"c)(0).ToString).ToList
+                                         Dim mTimes = (From d In mDRs Select time = d.ItemArray(8).GetDateTimeFormats("g"c)(0).ToString).ToList
                                          ' The y axis is widened to cover readings outside the
                                          ' valid range. For a valid range of 0–100 with readings
                                          ' from -3 to 120, the axis runs from -3 to 120.

@@ -39,7 +39,7 @@ Public Class DrawImage
             formatst.LineAlignment = StringAlignment.Center               '垂直居中
             formatst.Alignment = StringAlignment.Near                    '靠左
 
-            Dim SensorDeviceInforDataOfSensor As MonitorPointModels.MonitorPoint.SensorInforAndDataX
+            Dim SensorDeviceInforDataOfSensor As SensorDeviceModels.SensorDevice.DataOfSensor
             Dim SensorDeviceInfor As SensorDeviceModels.SensorDevice.SensorDeviceInfor
 
             Dim intYlist As Integer = 0        '画布上的Y轴

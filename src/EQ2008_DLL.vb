@@ -246,7 +246,7 @@ Public Class EQ2008_DLL
                 ' card 1 is written under [地址：0]. DelEQ2008_Dll_Set builds the header the same
                 ' way, and the two must stay in step.
                 Dim str_Address = String.Format("[地址：{0}]", card.CardId - 1)
-                Dim sb = New Text.StringBuilder
+                Dim sb = New System.Text.StringBuilder
                 sb.AppendLine(String.Format("CardType={0}", card.CardType))         '卡类型(10=单双色同步屏B款)
                 sb.AppendLine(String.Format("CardAddress={0}", card.CardId))      '卡地址(高位1，低位1)
                 sb.AppendLine(String.Format("CommunicationMode={0}", "1"))             '通信方式(0-串口，1-网口)

@@ -110,13 +110,13 @@ Public Class GeneralSettingsViews
             Return
         End If
 
-        If bt_ItemAddOrDel.mIconColor.ToString = (New SolidColorBrush(Colors.Green)).ToString Then
+        If bt_ItemAddOrDel.mIconColor.ToString = (New SolidColorBrush(Media.Colors.Green)).ToString Then
             cb_SensorCategory.Items.Add(itemContent)
             cb_SensorCategory.SelectedValue = itemContent
             bt_ItemAddOrDel.mIconFont = TextHelper.Unicode2IconFontCode("&#xe625;")
-            bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Colors.Red)
+            bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Media.Colors.Red)
 
-        ElseIf bt_ItemAddOrDel.mIconColor.ToString = (New SolidColorBrush(Colors.Red)).ToString Then
+        ElseIf bt_ItemAddOrDel.mIconColor.ToString = (New SolidColorBrush(Media.Colors.Red)).ToString Then
 
             Dim pointMonitorList As List(Of MonitorPoint.MonitorPointInforX) = MonitorStation.getMonitorPointsX
 
@@ -139,7 +139,7 @@ Public Class GeneralSettingsViews
             Else
                 cb_SensorCategory.Items.Remove(selectedCategory)
                 bt_ItemAddOrDel.mIconFont = TextHelper.Unicode2IconFontCode("&#xe88b;")
-                bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Colors.Green)
+                bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Media.Colors.Green)
             End If
 
         End If
@@ -154,16 +154,16 @@ Public Class GeneralSettingsViews
             For i = 0 To cb_Items.Count - 1
                 If cb_text = cb_Items(i).ToString Then
                     bt_ItemAddOrDel.mIconFont = TextHelper.Unicode2IconFontCode("&#xe625;")
-                    bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Colors.Red)
+                    bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Media.Colors.Red)
                     Exit Sub
                 Else
                     bt_ItemAddOrDel.mIconFont = TextHelper.Unicode2IconFontCode("&#xe88b;")
-                    bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Colors.Green)
+                    bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Media.Colors.Green)
                 End If
             Next
         Else
             bt_ItemAddOrDel.mIconFont = TextHelper.Unicode2IconFontCode("&#xe88b;")
-            bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Colors.Green)
+            bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Media.Colors.Green)
         End If
     End Sub
 
@@ -171,7 +171,7 @@ Public Class GeneralSettingsViews
         Dim cb_text As String = cb_SensorCategory.SelectedValue
         If cb_text IsNot String.Empty OrElse cb_text IsNot Nothing Then
             bt_ItemAddOrDel.mIconFont = TextHelper.Unicode2IconFontCode("&#xe625;")
-            bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Colors.Red)
+            bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Media.Colors.Red)
         End If
     End Sub
 

@@ -35,21 +35,21 @@ Public Class MonitorPointViews
                     If subPoint.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
                         subPoint.IsEnabled = True
                         If subPoint.GetType Is GetType(System.Windows.Controls.TextBlock) Then
-                            subPoint.Foreground = New SolidColorBrush(Colors.Black)
+                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Black)
                         End If
 
                         If subPoint.GetType Is GetType(System.Windows.Controls.TextBox) Then
-                            subPoint.Foreground = New SolidColorBrush(Colors.Black)
+                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Black)
                         End If
 
                         If subPoint.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
-                            subPoint.Foreground = New SolidColorBrush(Colors.Black)
+                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Black)
                         End If
 
                         If subPoint.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
                             ' mIPAddressBox takes its digit colour from mNumberColor rather than
                             ' Foreground.
-                            subPoint.mNumberColor = New SolidColorBrush(Colors.Black)
+                            subPoint.mNumberColor = New SolidColorBrush(Media.Colors.Black)
                         End If
 
                     End If
@@ -64,19 +64,19 @@ Public Class MonitorPointViews
                     If subPoint.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
                         subPoint.IsEnabled = False
                         If subPoint.GetType Is GetType(System.Windows.Controls.TextBlock) Then
-                            subPoint.Foreground = New SolidColorBrush(Colors.Gray)
+                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Gray)
                         End If
 
                         If subPoint.GetType Is GetType(System.Windows.Controls.TextBox) Then
-                            subPoint.Foreground = New SolidColorBrush(Colors.Gray)
+                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Gray)
                         End If
 
                         If subPoint.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
-                            subPoint.Foreground = New SolidColorBrush(Colors.Gray)
+                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Gray)
                         End If
 
                         If subPoint.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
-                            subPoint.mNumberColor = New SolidColorBrush(Colors.Gray)
+                            subPoint.mNumberColor = New SolidColorBrush(Media.Colors.Gray)
                         End If
                     End If
 

@@ -544,7 +544,7 @@ Public Class SerialServer
         End If
         ' The write runs on its own task, so the polling loop never waits on SQL.
         Task.Run(Sub()
-                     Dim connetsql As Data.SqlClient.SqlConnection = SQLHelper.ConnectSQL(DataBaseModules.dataBaseInfor.getSQlConnectCMD)  '连接数据库
+                     Dim connetsql As System.Data.SqlClient.SqlConnection = SQLHelper.ConnectSQL(DataBaseModules.dataBaseInfor.getSQlConnectCMD)  '连接数据库
                      Try
                          If connetsql IsNot Nothing Then
                              DataBaseModules.SQLDataBase.SaveDataToSQL(connetsql, DataOfMP)  '存储数据到数据库

@@ -1,16 +1,7 @@
 Imports System.Data.SqlClient
 
 Namespace DataBaseModules
-Public Class dataBaseInfor
-    Public Property dataBaseServerName As String
-    Public Property DataBaseUserName As String
-    Public Property DataBasePassWord As String
-
-    ''' <summary>
-    ''' 采样周期，单位秒
-    ''' </summary>
-    Public Property DataSaveCycle As Integer
-
+Partial Public Class dataBaseInfor
     ''' <summary>
     ''' On first run the default settings resource is written out, so the file always exists before
     ''' it is read. An existing file is never overwritten.

@@ -1,7 +1,7 @@
 Imports GalaSoft.MvvmLight
 
 Namespace DataBaseModules
-    Public Class dataBaseInfor
+    Partial Public Class dataBaseInfor
         Inherits ViewModelBase
 
         Public Property DataBaseUserName As String = String.Empty

@@ -1,15 +1,19 @@
 Imports System.IO
+Imports GalaSoft.MvvmLight
 Imports Newtonsoft.Json
 
 Namespace GeneralModels
 Public Class GeneralSettings
-
+    Inherits ViewModelBase
 
     ''' <summary>
     ''' 设置参数---信号灯故障类型
     ''' </summary>
     ''' <returns></returns>
+    <JsonConverter(GetType(JsonStringArrayConverter))>
     Public Property SensorCategory As String()
+    Public Sub New()
+    End Sub
 
     ''' <summary>
     ''' 获取配置文件

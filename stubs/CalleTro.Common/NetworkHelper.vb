@@ -1,0 +1,15 @@
+' Stand-in for the maker's CalleTro.Common library (not served by any registry): NetworkHelper.
+Imports System.Net.NetworkInformation
+
+Public Class NetworkHelper
+    ''' <summary>True when the host answers a ping.</summary>
+    Public Shared Function IsNetworkConnect(ip As String) As Boolean
+        Try
+            Using ping As New Ping()
+                Return ping.Send(ip, 1000).Status = IPStatus.Success
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+End Class
