@@ -124,6 +124,7 @@ Public Class SerialServer
                                               ' handlers must marshal to the UI thread, and the
                                               ' loop keeps changing the object afterwards.
                                               RaiseEvent OnMonitorPointDataChanged(dataofMonitorPoint)  '触发"监测点数据改变"事件
+                                              SendToClientDisplay()
                                           Else
                                               '如果数采未建立，则将所有通道的数值设置为未连接
                                               For j As Integer = 0 To dataofMonitorPoint.DataOfSensors.Count - 1
@@ -132,6 +133,7 @@ Public Class SerialServer
                                                   dataofMonitorPoint.DataOfSensors(j).DataOfHex = "00"
                                               Next
                                               RaiseEvent OnMonitorPointDataChanged(dataofMonitorPoint)  '触发"监测点数据改变"事件
+                                              SendToClientDisplay()
                                               ' Matches the 5 s period of heartTimer, which does
                                               ' the reconnecting; this loop only reports every
                                               ' channel as disconnected.
@@ -563,6 +565,23 @@ Public Class SerialServer
 
     End Sub
 
+
+    ''' <summary>
+    ''' 将本轮数据发送到客户端显示器：每轮一个连接，一个 DataOfSensor 的 JSON 数组。
+    ''' A display that does not answer within a second is skipped for this round.
+    ''' </summary>
+    Private Sub SendToClientDisplay()
+        If Not mpInfor.ClientDisplayIsEnable Then Return
+        Try
+            Using client As New TcpClient()
+                If client.ConnectAsync(mpInfor.IPAddressOfClientDisplay, CInt(mpInfor.PortOfClientDisplay)).Wait(1000) Then
+                    Dim bytes = System.Text.Encoding.UTF8.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(dataofMonitorPoint.DataOfSensors))
+                    client.GetStream().Write(bytes, 0, bytes.Length)
+                End If
+            End Using
+        Catch ex As Exception
+        End Try
+    End Sub
 
     ''' <summary>
     ''' 软件状态
