@@ -15,6 +15,8 @@ Public Class Station
     Implements IDisposable
 
     Public ReadOnly Rounds As New BlockingCollection(Of Dictionary(Of String, DataOfSensor))
+    ''' <summary>The DataOfMonitorPoint that SerialServer raised last; stable once the station is disposed.</summary>
+    Public Property Last As MonitorPoint.DataOfMonitorPoint
     Private _server As SerialServer
 
     ''' <summary>Writes the shipped monitor point pointed at the port, with a fast transport rule.</summary>
@@ -36,6 +38,7 @@ Public Class Station
 
     Public Sub Start()
         _server = New SerialServer(MonitorStation.getActivatedMonitorPoints()(0))
+        AddHandler _server.OnMonitorPointDataChanged, Sub(data) Last = data
         AddHandler _server.OnMonitorPointDataChanged,
             Sub(data) Rounds.Add(data.DataOfSensors.ToDictionary(Function(s) s.ID, Function(s) New DataOfSensor With {
                 .ID = s.ID, .Name = s.Name, .DataOfDec = s.DataOfDec, .ConnectStateOfDevice = s.ConnectStateOfDevice}))
@@ -55,5 +58,6 @@ Public Class Station
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If _server IsNot Nothing Then _server.StopRun()
+        _server = Nothing
     End Sub
 End Class
