@@ -27,7 +27,7 @@ Public Class DataReport
 
     Private Sub Initialization()
         If mMonitorPointInfor IsNot Nothing Then
-            cb_MonitorPointList.ItemsSource = mMonitorPointInfor.Name
+            cb_MonitorPointList.ItemsSource = {mMonitorPointInfor.Name}
             cb_MonitorPointList.SelectedIndex = 0
             cb_MonitorPointList.IsEnabled = False
         End If

@@ -103,7 +103,7 @@ Public Class MonitorPointControl_Local
         ' 在 InitializeComponent() 调用之后添加任何初始化。
         If Initialization() = True Then
             ' The connection test runs on a background task. Each failed attempt shows the waiting
-            ' text and pauses 5 seconds inside the dispatched call before retrying. The
+            ' text through the Dispatcher, then pauses 5 seconds on the task before retrying. The
             ' continuation runs only after a connection succeeds, and it runs off the UI thread,
             ' so AddMonitorPoint and ChangeFontSize go through the Dispatcher.
             Task.Factory.StartNew(Sub()
@@ -111,8 +111,8 @@ Public Class MonitorPointControl_Local
                                       Do While (SQLHelper.IsConnectSQL(sqlcmd) = False)
                                           Me.Dispatcher.Invoke(New Action(Sub()
                                                                               tb_MonitorPointName.Text = "正在连接数据库..."
-                                                                              System.Threading.Thread.Sleep(5000)
                                                                           End Sub))
+                                          System.Threading.Thread.Sleep(5000)
                                       Loop
                                   End Sub).ContinueWith(Sub()
                                                             AddMonitorPoint(_mMPInfor)

@@ -326,6 +326,13 @@ Public Class MonitorPointInforAndSensorInforViews
                 ' Receives the whole list, including an empty one when no point has the LED
                 ' display enabled.
                 EQ2008_DLL.SaveEQ2008_Dll_Set(hList)
+
+                ' The client display panels read their point's settings from SQL Server.
+                Dim connection = SQLHelper.ConnectSQL(DataBaseModules.dataBaseInfor.getSQlConnectCMD)
+                If connection IsNot Nothing Then
+                    DataBaseModules.SQLDataBase.SaveSettingsToSQL(connection, SettingsValue)
+                    SQLHelper.closeSQL(connection)
+                End If
             End If
 
         Catch ex As Exception

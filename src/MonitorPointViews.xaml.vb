@@ -16,6 +16,8 @@ Public Class MonitorPointViews
     End Sub
 
     Private Sub initialize()
+        ' SaveSettings compares LEDDisplayCardType with the DisplayCardType names.
+        cb_LEDDisplayType.ItemsSource = [Enum].GetNames(GetType(DisplayCardType))
     End Sub
 
     Private Sub cb_LedDisplayIsEnable_Checked(sender As Object, e As RoutedEventArgs)

@@ -23,6 +23,8 @@ Public Class SensorDeviceViews
         cb_DefMeasureDataSize.SelectedIndex = 0
         '传感器类别
         cb_SensorCategory.ItemsSource = GeneralSettings.getSensorCategorys.SensorCategory
+        '单位
+        cb_Unit.ItemsSource = [Enum].GetValues(GetType(Enums.UnitName)).Cast(Of Enums.UnitName).Distinct.ToList
     End Sub
 
     Public Event EnableIsChanged(ByVal SettingsValue As SensorDevice.SensorDeviceInfor)
