@@ -77,6 +77,22 @@ Public Class LedBoardTests
     End Sub
 
     <Fact>
+    Public Sub TextAndProgramsReachTheBoardWithTheirFont()
+        Dim log = Path.Combine(Environment.CurrentDirectory, "EQ2008_Dll.log")
+        File.Delete(log)
+        Dim board As New EQ2008_DLL()
+        board.sendText(2, "水质超标")
+        board.AddProgram(2)
+        board.AddProgram(2)
+        Assert.Equal({"User_RealtimeConnect card=2",
+                      "User_RealtimeSendText card=2 x=0 y=82 width=128 height=96 font=宋体 size=10 color=0000FF text=水质超标",
+                      "User_RealtimeDisConnect card=2",
+                      "User_AddProgram card=2 wait=0 playtime=10 index=0",
+                      "User_AddProgram card=2 wait=0 playtime=10 index=1"}, File.ReadAllLines(log))
+        Assert.Equal(1, board.g_iProgramIndex)
+    End Sub
+
+    <Fact>
     Public Sub BoardSettingsFileHasOneSectionPerCardAndOneCanBeRemoved()
         ' Section lines end with StringBuilder.AppendLine's new line; the header with vbCrLf.
         Dim NewLine = Environment.NewLine

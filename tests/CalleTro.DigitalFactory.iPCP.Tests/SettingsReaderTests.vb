@@ -86,5 +86,8 @@ Public Class SettingsReaderTests
         Assert.Equal({"MP000", "MP001"}, converted.Select(Function(p) p.ID))
         Assert.Equal({"S2", "S3", "S1"}, converted(1).SensorDeviceList.Select(Function(s) s.ID))
         Assert.Equal({"S1", "S2", "S3"}, points(0).SensorDeviceList.Select(Function(s) s.ID))
+        Dim fromCollection = MonitorStation.ConvertMonitorPointToMonitorPointX(New ObjectModel.ObservableCollection(Of MonitorPoint.MonitorPointInfor)(points))
+        Assert.Equal({"MP000", "MP001"}, fromCollection.Select(Function(p) p.ID))
+        Assert.Equal({"S2", "S3", "S1"}, fromCollection(1).SensorDeviceList.Select(Function(s) s.ID))
     End Sub
 End Class
