@@ -11,11 +11,7 @@ Class MainWindow
         Directory.CreateDirectory(Path.Combine(CalleTro.Common.DirectoryHelper.getFolderPath_Roaming(), "CalleTro", "DigitalFactory"))
         Dim args = Environment.GetCommandLineArgs()
         If args.Length > 1 Then
-            Dim dbInfor = DataBaseModules.dataBaseInfor.ReadDataBaseInfor()
-            cc_MonitorPoint.Content = New MonitorPointControl_Net(New CalleTro.Common.SQLHelper.DataBaseInfor With {.DataBaseName = "DigitalFactory",
-                                                                                                                 .IPaddress = dbInfor.dataBaseServerName,
-                                                                                                                 .UserName = dbInfor.DataBaseUserName,
-                                                                                                                 .PassWord = dbInfor.DataBasePassWord}, args(1))
+            cc_MonitorPoint.Content = New MonitorPointControl_Net(DataBaseModules.dataBaseInfor.getSQLDataBaseInfor(), args(1))
         Else
             cc_MonitorPoint.Content = New MonitorPointControl_Local()
         End If

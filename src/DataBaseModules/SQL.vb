@@ -13,13 +13,21 @@ Partial Public Class dataBaseInfor
     End Function
 
     Public Shared Function getSQlConnectCMD() As String
+        Dim infor = getSQLDataBaseInfor()
+        Return If(infor Is Nothing, Nothing, Common.SQLHelper.getSQLConnectCommand(infor))
+    End Function
+
+    ''' <summary>
+    ''' The connection settings of the settings file, for getSQlConnectCMD and the client display.
+    ''' </summary>
+    Public Shared Function getSQLDataBaseInfor() As Common.SQLHelper.DataBaseInfor
         Dim dbInfor As dataBaseInfor = ReadDataBaseInfor()
         If dbInfor IsNot Nothing Then
             ' The database name is fixed; only the server, user and password come from the file.
-            Return Common.SQLHelper.getSQLConnectCommand(New Common.SQLHelper.DataBaseInfor With {.DataBaseName = "DigitalFactory",
+            Return New Common.SQLHelper.DataBaseInfor With {.DataBaseName = "DigitalFactory",
                                                                              .IPaddress = dbInfor.dataBaseServerName,
                                                                              .UserName = dbInfor.DataBaseUserName,
-                                                                             .PassWord = dbInfor.DataBasePassWord})
+                                                                             .PassWord = dbInfor.DataBasePassWord}
         Else
             ' Reached when the settings file deserializes to Nothing, for example a file holding
             ' only null.

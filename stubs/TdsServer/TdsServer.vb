@@ -88,7 +88,8 @@ Public Class TdsServer
             Dim header = ReadExactly(stream, 8)
             If header Is Nothing Then Return Nothing
             type = header(0)
-            message.Write(ReadExactly(stream, header(2) * 256 + header(3) - 8), 0, header(2) * 256 + header(3) - 8)
+            Dim length = header(2) * 256 + header(3) - 8
+            message.Write(ReadExactly(stream, length), 0, length)
             If (header(1) And 1) = 1 Then Return message.ToArray()
         Loop
     End Function

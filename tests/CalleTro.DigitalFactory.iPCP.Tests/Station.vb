@@ -38,10 +38,12 @@ Public Class Station
 
     Public Sub Start()
         _server = New SerialServer(MonitorStation.getActivatedMonitorPoints()(0))
-        AddHandler _server.OnMonitorPointDataChanged, Sub(data) Last = data
         AddHandler _server.OnMonitorPointDataChanged,
-            Sub(data) Rounds.Add(data.DataOfSensors.ToDictionary(Function(s) s.ID, Function(s) New DataOfSensor With {
-                .ID = s.ID, .Name = s.Name, .DataOfDec = s.DataOfDec, .ConnectStateOfDevice = s.ConnectStateOfDevice}))
+            Sub(data)
+                Last = data
+                Rounds.Add(data.DataOfSensors.ToDictionary(Function(s) s.ID, Function(s) New DataOfSensor With {
+                    .ID = s.ID, .Name = s.Name, .DataOfDec = s.DataOfDec, .ConnectStateOfDevice = s.ConnectStateOfDevice}))
+            End Sub
         Assert.True(_server.init())
         _server.StartRun()
     End Sub
