@@ -9,6 +9,7 @@ Class MainWindow
         InitializeComponent()
         ' The Create_Default* writers need the settings folder.
         Directory.CreateDirectory(Path.Combine(CalleTro.Common.DirectoryHelper.getFolderPath_Roaming(), "CalleTro", "DigitalFactory"))
+        TransportRuleModels.TransportRule.Create_DefaultTransportRuleSetting()
         Dim args = Environment.GetCommandLineArgs()
         If args.Length > 1 Then
             cc_MonitorPoint.Content = New MonitorPointControl_Net(DataBaseModules.dataBaseInfor.getSQLDataBaseInfor(), args(1))

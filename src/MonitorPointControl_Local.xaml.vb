@@ -285,9 +285,9 @@ Public Class MonitorPointControl_Local
     Private Sub StopWork()
         Try
             MessageBoxX.MessageBoxXConfigurations.Clear()
+            RemoveHandler serialServer.OnStateChanged, AddressOf StopWork
             serialServer.StopRun()
             RemoveHandler serialServer.OnMonitorPointDataChanged, AddressOf sendDataToMonitorPointControls
-            RemoveHandler serialServer.OnStateChanged, AddressOf StopWork
 
             '停止定时器
             Tick_Stop()

@@ -327,10 +327,12 @@ Public Class MonitorPointInforAndSensorInforViews
                 ' display enabled.
                 EQ2008_DLL.SaveEQ2008_Dll_Set(hList)
 
-                ' The client display panels read their point's settings from SQL Server.
+                ' The client display panels read their point's settings from SQL Server: the
+                ' activated points with their enabled sensors, read back from the file just written,
+                ' as the station polls and sends them.
                 Dim connection = SQLHelper.ConnectSQL(DataBaseModules.dataBaseInfor.getSQlConnectCMD)
                 If connection IsNot Nothing Then
-                    DataBaseModules.SQLDataBase.SaveSettingsToSQL(connection, SettingsValue)
+                    DataBaseModules.SQLDataBase.SaveSettingsToSQL(connection, getActivatedMonitorPoints())
                     SQLHelper.closeSQL(connection)
                 End If
             End If
