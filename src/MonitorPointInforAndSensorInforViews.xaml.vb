@@ -126,6 +126,8 @@ Public Class MonitorPointInforAndSensorInforViews
                                     ThePreviousSelectTreeViewItem = selectItem
                                 End If
                             Case GetType(SensorDeviceInfor)
+                                ' Repeated when another sensor of the same monitor point has this RS485 address.
+                                hObject.RS485IsRepeat = monitorPointList.Any(Function(p) p.ID = hObject.ParentID AndAlso p.SensorDeviceList.Any(Function(s) s IsNot hObject AndAlso s.RS485Address = hObject.RS485Address))
                                 If CheckSensorDeviceInforIsComplete(hObject) = False Then
                                     ThePreviousSelectTreeViewItem.IsSelected = True
                                     selectItem.IsSelected = False
@@ -370,7 +372,7 @@ Public Class MonitorPointInforAndSensorInforViews
                 Return False
             End If
 
-            If itemData.PortOfClientDisplay <= 0 Then
+            If Val(itemData.PortOfClientDisplay) <= 0 Then
                 Return False
             End If
         End If

@@ -116,6 +116,8 @@ Public Class SettingsViews
     ''' <param name="e"></param>
     Private Sub MainMenu_SelectedItem(sender As Object, e As RoutedEventArgs)
         ' Selected bubbles up, so OriginalSource is the TreeViewItem that was just selected.
+        ' The first item is selected while the window is still being built; Page_Loaded opens its page.
+        If Not IsLoaded Then Return
         Dim TreeitemChanged = TryCast(e.OriginalSource, System.Windows.Controls.TreeViewItem)
         If Not TreeitemChanged Is Nothing Then
             main_Menu(TreeitemChanged.Tag)

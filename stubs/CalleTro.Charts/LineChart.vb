@@ -3,7 +3,8 @@ Imports System.Globalization
 Imports System.Windows.Input
 Imports CalleTro.Charts.DataType
 
-''' <summary>Draws one series as a line over its y range, the two range lines and the hovered section.</summary>
+''' <summary>Draws one series as a line (a single reading as a dot) over its y range, with y labels every
+''' yAxisInterval, x labels every xAxisInterval points, the two range lines and the hovered section.</summary>
 Public Class LineChart
     Inherits FrameworkElement
 
@@ -70,19 +71,36 @@ Public Class LineChart
             dc.DrawLine(rangePen, New Point(0, YOf(limit)), New Point(ActualWidth, YOf(limit)))
         Next
         If TitleName IsNot Nothing Then
-            dc.DrawText(New FormattedText($"{TitleName} ({_axis.yUnit})", CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Microsoft YaHei UI"), 12, LineColor, VisualTreeHelper.GetDpi(Me).PixelsPerDip), New Point(2, 2))
+            dc.DrawText(LabelText($"{TitleName} ({_axis.yUnit})", 12, LineColor), New Point(2, 2))
+        End If
+        If _axis.yAxisInterval > 0 Then
+            For k = 0 To CInt(Math.Floor((_axis.yAxisMaximum - _axis.yAxisMinimum) / _axis.yAxisInterval + 0.000001))
+                Dim value = _axis.yAxisMinimum + k * _axis.yAxisInterval
+                dc.DrawText(LabelText(value.ToString(CultureInfo.CurrentCulture), 10, Brushes.Gray), New Point(2, YOf(value) - 12))
+            Next
         End If
         If _basedatas Is Nothing OrElse _basedatas.yAxisDatas Is Nothing Then Return
         Dim values = _basedatas.yAxisDatas
+        Dim xStep = CInt(_axis.xAxisInterval)
+        If _basedatas.xAxisDatas IsNot Nothing AndAlso xStep > 0 Then
+            For i = 0 To _basedatas.xAxisDatas.Count - 1 Step xStep
+                dc.DrawText(LabelText(_basedatas.xAxisDatas(i), 10, Brushes.Gray), New Point(XOf(i), ActualHeight - 14))
+            Next
+        End If
         Dim linePen As New Pen(LineColor, 1.5)
         For i = 1 To values.Count - 1
             dc.DrawLine(linePen, New Point(XOf(i - 1), YOf(values(i - 1))), New Point(XOf(i), YOf(values(i))))
         Next
+        If values.Count = 1 Then dc.DrawEllipse(LineColor, Nothing, New Point(XOf(0), YOf(values(0))), 3, 3)
         If _sectionValue >= 0 AndAlso _sectionValue < values.Count Then
             dc.DrawLine(New Pen(Brushes.Gray, 1), New Point(XOf(_sectionValue), 0), New Point(XOf(_sectionValue), ActualHeight))
             dc.DrawEllipse(LineColor, Nothing, New Point(XOf(_sectionValue), YOf(values(_sectionValue))), 3, 3)
         End If
     End Sub
+
+    Private Function LabelText(value As String, size As Double, brush As Brush) As FormattedText
+        Return New FormattedText(value, CultureInfo.CurrentCulture, FlowDirection.LeftToRight, New Typeface("Microsoft YaHei UI"), size, brush, VisualTreeHelper.GetDpi(Me).PixelsPerDip)
+    End Function
 
     Protected Overrides Sub OnMouseMove(e As MouseEventArgs)
         MyBase.OnMouseMove(e)
