@@ -3,14 +3,12 @@ Imports System.Windows.Media
 Imports CalleTro.DigitalFactory.iPCP.Enums
 
 Public Class MonitorPointViews
-    Private _source As OperationSource
     Public Sub New()
 
         ' This 调用是设计器所必需的。
         InitializeComponent()
 
         ' 在 InitializeComponent() 调用之后添加任何初始化。
-        _source = OperationSource.AutomaticLoaded
         initialize()
 
     End Sub
@@ -92,10 +90,8 @@ Public Class MonitorPointViews
             ' A disabled monitor point never keeps its LED display on.
             cb_LEDDisplayIsEnable.IsChecked = False
         End If
-        RaiseEvent EnableValueIsChanged(Me.DataContext.ID, cb_MonitorPointIsEnable.IsChecked, _source)
-        ' Only the first change after construction is reported as AutomaticLoaded and every later
-        ' one as ManualChange, so this line must stay after the RaiseEvent.
-        _source = OperationSource.ManualChange
+        ' Changes before the page is loaded come from the binding; later ones from the user.
+        RaiseEvent EnableValueIsChanged(Me.DataContext.ID, cb_MonitorPointIsEnable.IsChecked, If(IsLoaded, OperationSource.ManualChange, OperationSource.AutomaticLoaded))
     End Sub
 
 

@@ -114,8 +114,8 @@ Public Class SerialServer
                                                   dataofMonitorPoint.DataOfSensors(j).DataOfDec = t.DataOfDec  '获取测量值(10进制)
                                                   dataofMonitorPoint.DataOfSensors(j).DataOfHex = t.DataOfHex  '获取测量值(16进制)
                                               Next
-                                              PreSaveData.Add(dataofMonitorPoint)   '将采集到的数据添加到预存数据集合中
-                                              If (Now - dataofMonitorPoint.LastSavedTime).Minutes >= dataBaseInfor.DataSaveCycle Then  '达到存储时间，则将数据存入数据库
+                                              PreSaveData.Add(Newtonsoft.Json.JsonConvert.DeserializeObject(Of MonitorPoint.DataOfMonitorPoint)(Newtonsoft.Json.JsonConvert.SerializeObject(dataofMonitorPoint)))   '将采集到的数据添加到预存数据集合中
+                                              If (Now - dataofMonitorPoint.LastSavedTime).TotalMinutes >= dataBaseInfor.DataSaveCycle Then  '达到存储时间，则将数据存入数据库
                                                   SaveToDatabase()
                                                   dataofMonitorPoint.LastSavedTime = Now
                                               End If
@@ -502,7 +502,7 @@ Public Class SerialServer
             DataOptimization = datas(0)
 
             For i As Integer = 0 To mainData.Count - 1
-                DataOptimization.DataOfSensors(i).DataOfDec = mainData(i)(CInt(Math.Ceiling(mainData(i).Count / 2)))
+                DataOptimization.DataOfSensors(i).DataOfDec = mainData(i)(CInt(Math.Ceiling(mainData(i).Count / 2)) - 1)
             Next
 
         Else

@@ -78,6 +78,33 @@ Public Class SerialServerTests
     End Sub
 
     <Fact>
+    Public Sub TheSaveTakesTheMiddleValueOfTheBufferedRoundsAndASingleRoundItsOwn()
+        Dim steps As New Queue(Of UShort)({900US, 520US, 910US})
+        _device.SetRegister(1, 0, 1125)
+        _device.SetRegister(2, 0, 250)
+        _device.SetRegister(3, 0, 500)
+        AddHandler _device.Answered, Sub(address)
+                                         If address <> 3 Then Return
+                                         If steps.Count > 0 Then _device.SetRegister(3, 0, steps.Dequeue()) Else _station.Server.State = SoftState.IsStop
+                                     End Sub
+        _device.Start()
+        Station.WriteSettings(_device.Port, Sub(point) point.SensorDeviceList(2).ToleranceOfData = 0)
+        _station.Start()
+        _station.WaitFor(Function(r) r("S3").DataOfDec > 90.5)
+        Dim server = _station.Server
+        server.StopRun()
+
+        ' What SaveToDatabase does: the buffered rounds through DataOptimization.
+        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        Dim buffer = GetType(SerialServer).GetField("PreSaveData", flags).GetValue(server)
+        Dim optimize = GetType(SerialServer).GetMethod("DataOptimization", flags, Nothing, {buffer.GetType()}, Nothing)
+        ' S3 read 50, 90, 52 and 91: the lower middle value is 52.
+        Assert.Equal(52.0, CDbl(optimize.Invoke(server, {buffer}).DataOfSensors(2).DataOfDec), 6)
+        buffer.RemoveRange(0, buffer.Count - 1)
+        Assert.Equal(91.0, CDbl(optimize.Invoke(server, {buffer}).DataOfSensors(2).DataOfDec), 6)
+    End Sub
+
+    <Fact>
     Public Sub WithTheDeviceServerDownEveryChannelIsUnConnectedUntilTheHeartbeatReconnects()
         Dim port = Station.FreePort()
         Station.WriteSettings(port)

@@ -17,7 +17,7 @@ Public Class Station
     Public ReadOnly Rounds As New BlockingCollection(Of Dictionary(Of String, DataOfSensor))
     ''' <summary>The DataOfMonitorPoint that SerialServer raised last; stable once the station is disposed.</summary>
     Public Property Last As MonitorPoint.DataOfMonitorPoint
-    Private _server As SerialServer
+    Public Property Server As SerialServer
 
     ''' <summary>Writes the shipped monitor point pointed at the port, with a fast transport rule.</summary>
     Public Shared Sub WriteSettings(port As Integer, Optional change As Action(Of MonitorPoint.MonitorPointInforX) = Nothing)
@@ -37,15 +37,15 @@ Public Class Station
     End Function
 
     Public Sub Start()
-        _server = New SerialServer(MonitorStation.getActivatedMonitorPoints()(0))
-        AddHandler _server.OnMonitorPointDataChanged,
+        Server = New SerialServer(MonitorStation.getActivatedMonitorPoints()(0))
+        AddHandler Server.OnMonitorPointDataChanged,
             Sub(data)
                 Last = data
                 Rounds.Add(data.DataOfSensors.ToDictionary(Function(s) s.ID, Function(s) New DataOfSensor With {
                     .ID = s.ID, .Name = s.Name, .DataOfDec = s.DataOfDec, .ConnectStateOfDevice = s.ConnectStateOfDevice}))
             End Sub
-        Assert.True(_server.init())
-        _server.StartRun()
+        Assert.True(Server.init())
+        Server.StartRun()
     End Sub
 
     ''' <summary>The first round, within the timeout, that meets the condition.</summary>
@@ -59,7 +59,7 @@ Public Class Station
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If _server IsNot Nothing Then _server.StopRun()
-        _server = Nothing
+        If Server IsNot Nothing Then Server.StopRun()
+        Server = Nothing
     End Sub
 End Class
