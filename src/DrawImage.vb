@@ -19,8 +19,8 @@ Public Class DrawImage
     Private Shared ReadOnly OutRangeColor As Brush = New SolidBrush(Color.Red)                '文字颜色:红色
 
     ''' <summary>
-    ''' DataOfSensors needs at least three entries, and fewer throws. The returned bitmap belongs to
-    ''' the caller, who must dispose it.
+    ''' Up to the first three entries of DataOfSensors are drawn, one a row. The returned bitmap
+    ''' belongs to the caller, who must dispose it.
     ''' </summary>
     Public Shared Function DrawDataImage(monitorPointInfor As MonitorPointModels.MonitorPoint.MonitorPointInforX, monitorPointData As MonitorPointModels.MonitorPoint.DataOfMonitorPoint, BottomText As String, ImageType As Enums.LedImageType) As Bitmap
         Dim bmp As Bitmap = DrawBasicImage(monitorPointData, BottomText)
@@ -32,10 +32,8 @@ Public Class DrawImage
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic   '图像显示模式
         g.DrawImage(bmp, 0, 0, bmp.Width, bmp.Height)
 
-        Using fnt As Font = New Font(FontName, FontSize() - 1.2)   '字体样式
+        Using fnt As Font = New Font(FontName, FontSize() - 1.2), formatst As New StringFormat()   '字体样式，文字格式
             Dim forecolor As Brush = InRangeColor                       '文字颜色
-            Dim formatst As StringFormat = New StringFormat        '文字格式
-            formatst = New StringFormat()
             formatst.LineAlignment = StringAlignment.Center               '垂直居中
             formatst.Alignment = StringAlignment.Near                    '靠左
 
@@ -43,7 +41,7 @@ Public Class DrawImage
             Dim SensorDeviceInfor As SensorDeviceModels.SensorDevice.SensorDeviceInfor
 
             Dim intYlist As Integer = 0        '画布上的Y轴
-            For i As Integer = 0 To txtRowCount - 1
+            For i As Integer = 0 To Math.Min(txtRowCount, monitorPointData.DataOfSensors.Count) - 1
                 SensorDeviceInforDataOfSensor = monitorPointData.DataOfSensors(i)
 
                 SensorDeviceInfor = monitorPointInfor.SensorDeviceList.Find(Function(f As SensorDeviceModels.SensorDevice.SensorDeviceInfor) f.ID = SensorDeviceInforDataOfSensor.ID)
@@ -61,8 +59,8 @@ Public Class DrawImage
                 Dim tempContext As String = $"{SensorDeviceInforDataOfSensor.DataOfDec} {tempUnitName}"
                 ' Values equal to MinRangeOfCriterionData or MaxRangeOfCriterionData count as in
                 ' range. SensorDeviceInfor is Nothing when no device in SensorDeviceList has this
-                ' sensor's ID, and reading its bounds then throws.
-                If SensorDeviceInforDataOfSensor.DataOfDec > SensorDeviceInfor.MaxRangeOfCriterionData Or SensorDeviceInforDataOfSensor.DataOfDec < SensorDeviceInfor.MinRangeOfCriterionData Then
+                ' sensor's ID; such a value has no range and is drawn as in range.
+                If SensorDeviceInfor IsNot Nothing AndAlso (SensorDeviceInforDataOfSensor.DataOfDec > SensorDeviceInfor.MaxRangeOfCriterionData Or SensorDeviceInforDataOfSensor.DataOfDec < SensorDeviceInfor.MinRangeOfCriterionData) Then
                     forecolor = OutRangeColor
                     ' In Exceeding mode an out-of-range value leaves its cell blank. Any other
                     ' ImageType draws nothing for that row either.
@@ -95,9 +93,8 @@ Public Class DrawImage
         g.DrawImage(bmp, 0, 0, bmp.Width, bmp.Height)
 
         'Image定制化开始________________________________________________________-
-        Using fnt As Font = New Font(FontName, FontSize())   '字体样式
+        Using fnt As Font = New Font(FontName, FontSize()), formatst As New StringFormat()   '字体样式，文字设置对象
             Dim forecolor As Brush = InRangeColor         '文字颜色
-            Dim formatst As StringFormat = New StringFormat              '文字设置对象
             formatst.LineAlignment = StringAlignment.Center               '垂直居中
             formatst.Alignment = StringAlignment.Center                      '水平居中
 
@@ -108,14 +105,13 @@ Public Class DrawImage
 
         g.DrawImage(bmp, 0, 0, bmp.Width, bmp.Height)
         '文字2
-        Using fnt As Font = New Font(FontName, FontSize() - 1.4)
+        Using fnt As Font = New Font(FontName, FontSize() - 1.4), formatst As New StringFormat()
             Dim forecolor As Brush = OutRangeColor
-            Dim formatst As StringFormat = New StringFormat
             formatst.LineAlignment = StringAlignment.Center
             formatst.Alignment = StringAlignment.Far
 
             Dim intAstart As Integer = 0          '每一行的步进
-            For i As Integer = 0 To txtRowCount - 1
+            For i As Integer = 0 To Math.Min(txtRowCount, monitorPointData.DataOfSensors.Count) - 1
                 intAstart = intAstart + FontHeight + 1
                 Dim rect As RectangleF = New RectangleF(New Point(0, intAstart), New Size(TitleWidth, FontHeight))
                 ' A full-width colon closes each label.
@@ -125,8 +121,7 @@ Public Class DrawImage
         End Using
 
         '文字3
-        Using fnt As Font = New Font(FontName, FontSize() - 1.4)  '文字3的字体样式
-            Dim formatst As StringFormat = New StringFormat   '文字3的文字设置对象
+        Using fnt As Font = New Font(FontName, FontSize() - 1.4), formatst As New StringFormat()  '文字3的字体样式，文字设置对象
             formatst.LineAlignment = StringAlignment.Center           '文字的垂直居中
             formatst.Alignment = StringAlignment.Center                              '文字水平居中
 

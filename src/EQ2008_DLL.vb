@@ -111,6 +111,8 @@ Public Class EQ2008_DLL
                     Dim sendSuccess = EQ2008_DLL.User_RealtimeSendData(CardID, iDestX, iDestY, iWidth, iHeight, p)
 
                     bmp1.Dispose()
+                    ms.Dispose()
+                    bmp.Dispose()
                     EQ2008_DLL.DeleteObject(p)
                 End If
             Catch ex As Exception
@@ -147,12 +149,15 @@ Public Class EQ2008_DLL
     Private Function BytesToIntptr(bytes As Byte()) As IntPtr
         Dim size As Integer = bytes.Length
         Dim buffer As IntPtr = Marshal.AllocHGlobal(size)
+        ' The caller owns the buffer and frees it with Marshal.FreeHGlobal; it is freed here only
+        ' when the copy fails.
         Try
 
             Marshal.Copy(bytes, 0, buffer, size)
             Return buffer
-        Finally
+        Catch
             Marshal.FreeHGlobal(buffer)
+            Throw
         End Try
     End Function
     Private Function Bitmap2Byte(bitmap As Bitmap) As Byte()
@@ -173,6 +178,7 @@ Public Class EQ2008_DLL
         Dim stream As New MemoryStream()
 
         bmp.Save(stream, System.Drawing.Imaging.ImageFormat.Bmp)
+        stream.Position = 0
 
         Dim image As New Windows.Media.Imaging.BitmapImage()
 
@@ -190,9 +196,10 @@ Public Class EQ2008_DLL
             Dim bmpEncoder As Windows.Media.Imaging.BitmapEncoder = New Windows.Media.Imaging.BmpBitmapEncoder()
             bmpEncoder.Frames.Add(Windows.Media.Imaging.BitmapFrame.Create(source))
             bmpEncoder.Save(ms)
-            Dim bmp As New Bitmap(ms)
-
-            Return bmp
+            ' A copy, since a Bitmap read from a stream needs the stream, which closes here.
+            Using streamBmp As New Bitmap(ms)
+                Return New Bitmap(streamBmp)
+            End Using
 
         End Using
     End Function

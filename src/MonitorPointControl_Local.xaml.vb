@@ -178,8 +178,9 @@ Public Class MonitorPointControl_Local
                                   Dim m_SizeF As New System.Drawing.SizeF()
                                   m_SizeF.Height = Me.bd_MonitorPoint.ActualHeight
                                   m_SizeF.Width = Me.bd_MonitorPoint.ActualWidth
-                                  Dim mFontSize = TextHelper.FontResize(m_SizeF, Me.tb_MonitorPointName.Text, New System.Drawing.Font(Me.tb_MonitorPointName.FontFamily.ToString(), Me.tb_MonitorPointName.FontSize))
-                                  Me.tb_MonitorPointName.FontSize = mFontSize
+                                  Using mFont As New System.Drawing.Font(Me.tb_MonitorPointName.FontFamily.ToString(), Me.tb_MonitorPointName.FontSize)
+                                      Me.tb_MonitorPointName.FontSize = TextHelper.FontResize(m_SizeF, Me.tb_MonitorPointName.Text, mFont)
+                                  End Using
 
                                   Dim mTitleHeight As Double
                                   ' Every sensor row gets an equal share of the group grid. A 400
@@ -224,8 +225,9 @@ Public Class MonitorPointControl_Local
                                       Dim m_SizeF_SensorCategory As New System.Drawing.SizeF()
                                       m_SizeF_SensorCategory.Height = m_SensorCategoryBorder.ActualHeight
                                       m_SizeF_SensorCategory.Width = m_SensorCategoryBorder.ActualWidth
-                                      Dim mFontSize_SensorCategory = TextHelper.FontResize(m_SizeF_SensorCategory, m_SensorCategory.Text, New System.Drawing.Font(m_SensorCategory.FontFamily.ToString(), m_SensorCategory.FontSize))
-                                      mList.Add(mFontSize_SensorCategory)
+                                      Using mFont As New System.Drawing.Font(m_SensorCategory.FontFamily.ToString(), m_SensorCategory.FontSize)
+                                          mList.Add(TextHelper.FontResize(m_SizeF_SensorCategory, m_SensorCategory.Text, mFont))
+                                      End Using
                                   Next
 
                                   ' Every category takes the smallest fitted size so the labels
@@ -533,17 +535,19 @@ Public Class MonitorPointControl_Local
                                  ' 调用主程序调整字体
                                  For m As Integer = 0 To dataOfSensors.Count - 1
                                      Dim sensorControl As SensorControl = getSensorControl(grid_SensorsGroup, dataOfSensors(m).ID)
-                                     sensorControl.tb_SensorValue.FontSize = fontsize
+                                     If sensorControl IsNot Nothing Then
+                                         sensorControl.tb_SensorValue.FontSize = fontsize
+                                     End If
 
                                  Next
                              End Sub)
 
         '数据刷新处，检查当前数据是否超标，并显示图片
         Dim IsExceeding As Func(Of Boolean) = Function()
-                                                  ' Only the first three readings are tested, so the
-                                                  ' data must carry at least three entries. Readings
-                                                  ' past index 2 never mark the point as exceeding.
-                                                  For n As Integer = 0 To 2
+                                                  ' Only the first three readings, those drawn on the
+                                                  ' board, are tested. Readings past index 2 never mark
+                                                  ' the point as exceeding.
+                                                  For n As Integer = 0 To Math.Min(LEDtxtRowCount, monitorPointData.DataOfSensors.Count) - 1
                                                       Dim mDataOfSensor = monitorPointData.DataOfSensors(n)
                                                       Dim mSensorInfor = _mMPInfor.SensorDeviceList.Find(Function(x)
                                                                                                              If x.ID = mDataOfSensor.ID Then
@@ -552,7 +556,7 @@ Public Class MonitorPointControl_Local
                                                                                                                  Return False
                                                                                                              End If
                                                                                                          End Function)
-                                                      If mDataOfSensor.DataOfDec > mSensorInfor.MaxRangeOfCriterionData Or mDataOfSensor.DataOfDec < mSensorInfor.MinRangeOfCriterionData Then
+                                                      If mSensorInfor IsNot Nothing AndAlso (mDataOfSensor.DataOfDec > mSensorInfor.MaxRangeOfCriterionData Or mDataOfSensor.DataOfDec < mSensorInfor.MinRangeOfCriterionData) Then
                                                           Return True
                                                       End If
                                                   Next
@@ -570,10 +574,10 @@ Public Class MonitorPointControl_Local
             If CalleTro.Common.NetworkHelper.IsNetworkConnect(_mMPInfor.IPAddressOfLEDDisplay) Then
                 Me.tb_LedDisplay.Style = TryCast(Me.FindResource("LedDisplay_Connect"), Style)
                 ' Captions are rebuilt from the configured "/"-separated text on every update, so
-                ' live values never pile up.
-                Me.txtList = New List(Of String)()
+                ' live values never pile up. The text timer sees the new list only once it is built.
+                Dim txtList = New List(Of String)()
                 If Me._mMPInfor.TextOfLEDDisplay IsNot String.Empty Then
-                    Me.txtList = Me._mMPInfor.TextOfLEDDisplay.Split("/").ToList()
+                    txtList = Me._mMPInfor.TextOfLEDDisplay.Split("/").ToList()
                 End If
                 ' Sensors from index LEDtxtRowCount onward are appended as live captions. With 5
                 ' sensors, indexes 3 and 4 add lines of category, name, value and unit. A sensor
@@ -596,13 +600,14 @@ Public Class MonitorPointControl_Local
                         Dim vlue As Double = getSensorValue()
 
                         Dim m_txt As String = $"{ s_SensorDevice.Category }{ s_SensorDevice.Name }：{ vlue }{ unit }"
-                        Me.txtList.Add(m_txt)
+                        txtList.Add(m_txt)
                     Next
                 End If
 
                 ' Each caption is cut to fit the board width, and OptimizeText replaces txtList
                 ' with a new list.
                 Call OptimizeText(txtList)
+                Me.txtList = txtList
 
                 isStandardExceedingExist = IsExceeding.Invoke()
                 ' Within limits both slots hold the same picture, so the one-second alternation
@@ -678,21 +683,22 @@ Public Class MonitorPointControl_Local
             Dim strTemp As String = ""
             Dim k As Integer = 0
             Dim sTEx As Integer = 0
-            ' The width is measured before the next character is appended, so the loop ends one
-            ' character after the measured prefix reaches fontLength. If "ABCDE" measures 105, the
-            ' kept text is "ABCDEF". The loop always ends because the whole string is already
-            ' known to be wider than fontLength.
+            ' The width is measured after each character is appended, so the loop ends with the
+            ' first prefix that reaches fontLength. If "ABCDE" measures 105, the kept text is
+            ' "ABCDE". The loop always ends because the whole string is already known to be wider
+            ' than fontLength.
             While sTEx < fontLength
-                sTEx = System.Windows.Forms.TextRenderer.MeasureText(strTemp, drawFont).Width
                 If k < strTxt.Length Then
                     strTemp += strTxt.Substring(k, 1)
                 End If
                 k = k + 1
+                sTEx = System.Windows.Forms.TextRenderer.MeasureText(strTemp, drawFont).Width
             End While
             strTxtList.Add(strTemp)
         Else
             strTxtList.Add(strTxt)
         End If
+        drawFont.Dispose()
     End Sub
 
     ''' <summary>
@@ -728,6 +734,8 @@ Public Class MonitorPointControl_Local
     ''' txtList is rebuilt on the UI thread.
     ''' </summary>
     Private Sub timer_bottomTextChanged(sender As Object, e As Timers.ElapsedEventArgs)
+        ' One list is read throughout, even if a data update replaces txtList meanwhile.
+        Dim txtList = Me.txtList
         If txtList.Count > 0 Then
             Dim txtCount = txtList.Count
             ' A data update can replace txtList with a shorter list, so the index is wrapped

@@ -148,8 +148,9 @@ Partial Public Class SensorControl
         ' the System.Drawing font.
         textBlock.FontSize = border.ActualHeight / 2
         Dim contentSize As New System.Drawing.SizeF With {.Height = border.ActualHeight, .Width = border.ActualWidth}
-        Dim fontSize As Double = CalleTro.Common.TextHelper.FontResize(contentSize, textBlock.Text, New System.Drawing.Font(textBlock.FontFamily.ToString(), textBlock.FontSize))
-        Return fontSize
+        Using font As New System.Drawing.Font(textBlock.FontFamily.ToString(), textBlock.FontSize)
+            Return CalleTro.Common.TextHelper.FontResize(contentSize, textBlock.Text, font)
+        End Using
     End Function
 
     ''' <summary>

@@ -24,7 +24,7 @@ Public Class SensorDeviceViews
         '传感器类别
         cb_SensorCategory.ItemsSource = GeneralSettings.getSensorCategorys.SensorCategory
         '单位
-        cb_Unit.ItemsSource = [Enum].GetValues(GetType(Enums.UnitName)).Cast(Of Enums.UnitName).Distinct.ToList
+        cb_Unit.ItemsSource = [Enum].GetValues(GetType(Enums.UnitName)).Cast(Of Enums.UnitName).ToList
     End Sub
 
     Public Event EnableIsChanged(ByVal SettingsValue As SensorDevice.SensorDeviceInfor)

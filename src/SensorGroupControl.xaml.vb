@@ -67,8 +67,13 @@ Partial Public Class SensorGroupControl
         Dim SensorGroup As SensorGroupControl = TryCast(sender, SensorGroupControl)
         Dim SensorsInfor As List(Of SensorDeviceInfor) = TryCast(e.NewValue, List(Of SensorDeviceInfor))
 
-        '清空控件
+        '清空控件：旧传感器的名称与行列定义一并清除
+        For Each SensorCtr As SensorControl In SensorGroup.grid_Sensors.Children
+            SensorGroup.grid_Sensors.UnregisterName(SensorCtr.mSensorInfor.ID)
+        Next
         SensorGroup.grid_Sensors.Children.Clear()
+        SensorGroup.grid_Sensors.RowDefinitions.Clear()
+        SensorGroup.grid_Sensors.ColumnDefinitions.Clear()
 
         '布置组件
         addGrid(SensorGroup.grid_Sensors, 1, SensorsInfor.Count)

@@ -16,7 +16,7 @@ Public Class UnitModels
                 result = Math.Round(data, 1)
             Case UnitName.Humidity
                 result = Math.Round(data, 0)
-            Case UnitName.Power
+            Case UnitName.Power, UnitName.kilowatt_hour
                 result = Math.Round(data, 2)
         End Select
         Return result

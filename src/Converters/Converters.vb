@@ -51,9 +51,9 @@ Public Class BoolToFontSize
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
         If DirectCast(value, Boolean) Then
-            Return 18
+            Return 18.0
         Else
-            Return 15
+            Return 15.0
         End If
     End Function
 
@@ -69,9 +69,9 @@ Public Class BoolToHeight
         If DirectCast(value, Boolean) Then
             ' This is inverted relative to BoolToFontSize: True gives the smaller height, 35, and
             ' False gives 45.
-            Return 35
+            Return 35.0
         Else
-            Return 45
+            Return 45.0
         End If
     End Function
 

@@ -19,6 +19,6 @@ Public Enum UnitName
     <Description("kW")>
     Power
     <Description("度")>
-    kilowatt_hour = 4
+    kilowatt_hour
 End Enum
 End Namespace

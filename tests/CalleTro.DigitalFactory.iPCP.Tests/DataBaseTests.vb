@@ -1,5 +1,6 @@
 Imports System.Data.SqlClient
 Imports CalleTro.Common
+Imports CalleTro.DigitalFactory.iPCP
 Imports CalleTro.DigitalFactory.iPCP.DataBaseModules
 Imports CalleTro.DigitalFactory.iPCP.MonitorPointModels
 Imports Newtonsoft.Json
@@ -77,6 +78,17 @@ Public Class DataBaseTests
             Assert.Equal("二号车间", SQLDataBase.getSettingsFromSQL(connection, "DigitalFactory", "MP001").Name)
             Assert.Equal(3, SQLDataBase.getSettingsFromSQL(connection, "DigitalFactory", "MP001").SensorDeviceList.Count)
             Assert.Equal({"温度", "湿度"}, SQLDataBase.getsensorCategorysFromSQL(connection, "DigitalFactory", "MP002"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PowerAndKilowattHourReadingsAreStoredUnderTheirOwnUnits()
+        Dim round As New MonitorPoint.DataOfMonitorPoint With {.ID = "MP001", .Name = "一号监测点", .DataOfSensors = New List(Of SensorDeviceModels.SensorDevice.DataOfSensor) From {
+            New SensorDeviceModels.SensorDevice.DataOfSensor With {.ID = "P1", .Name = "功率", .Category = "电量", .Unit = Enums.UnitName.Power, .DataOfDec = 1.5, .ConnectStateOfDevice = Enums.ConnectState.Connect},
+            New SensorDeviceModels.SensorDevice.DataOfSensor With {.ID = "E1", .Name = "电能", .Category = "电量", .Unit = Enums.UnitName.kilowatt_hour, .DataOfDec = 2.5, .ConnectStateOfDevice = Enums.ConnectState.Connect}}}
+        Using connection = Connect()
+            Assert.True(SQLDataBase.SaveDataToSQL(connection, round))
+            Assert.Equal({"kW", "度"}, SQLDataBase.GetDataFromSQL(connection, "MP001", "电量", Today, Today).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r.ItemArray(6))))
         End Using
     End Sub
 

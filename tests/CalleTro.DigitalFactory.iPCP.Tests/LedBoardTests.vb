@@ -65,6 +65,19 @@ Public Class LedBoardTests
     End Sub
 
     <Fact>
+    Public Sub APointOfTwoReadingsOneOfAnUnknownSensorIsStillDrawn()
+        Dim point = MonitorStation.getActivatedMonitorPoints()(0)
+        Dim data = Readings()
+        data.DataOfSensors.RemoveAt(1)
+        data.DataOfSensors(1).ID = "S9"
+        Using bmp = DrawImage.DrawDataImage(point, data, "", LedImageType.normal)
+            Assert.True(Colours(bmp, ValueArea(0)).Green > 10)
+            Assert.True(Colours(bmp, ValueArea(1)).Green > 10, "a reading with no range is drawn in range")
+            Assert.Equal((0, 0), Colours(bmp, ValueArea(2)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SendImageConnectsSendsA128By96FrameAndDisconnects()
         Dim log = Path.Combine(Environment.CurrentDirectory, "EQ2008_Dll.log")
         File.Delete(log)
