@@ -184,7 +184,7 @@ Public Class MonitorPointControl_Net
             closeSQL(mConnection)
             Return monitorPointInfor
         Else
-            Me.tb_MonitorPointName.Text = "数据库链接失败！"
+            Me.Dispatcher.Invoke(Sub() Me.tb_MonitorPointName.Text = "数据库链接失败！")
             Return Nothing
         End If
     End Function
@@ -321,11 +321,11 @@ Public Class MonitorPointControl_Net
         dataReportWindow.ShowDialog()
     End Sub
     ''' <summary>
-    ''' tcpServer and heartTimer are Shared, so every instance of this control uses one listener and
-    ''' one timer; a new instance's TcpServerInit closes the socket opened by the previous one.
+    ''' Each instance of this control has its own listener on its monitor point's display address
+    ''' and port, and its own timer.
     ''' </summary>
-    Private Shared tcpServer As Socket
-    Private Shared heartTimer As Timer
+    Private tcpServer As Socket
+    Private heartTimer As Timer
     ''' <summary>
     ''' With a listener already open, it is closed, cleared and the method re-entered once, so the
     ''' Else branch binds a fresh socket to the new ip and port.
@@ -374,6 +374,10 @@ Public Class MonitorPointControl_Net
                         End If
                     End If
                 Catch ex As Exception
+                    ' A listener that failed to bind is dropped, so the heart timer binds again.
+                    Console.WriteLine(String.Format("server init failed: {0}", ex.Message))
+                    Me.tcpServer.Close()
+                    Me.tcpServer = Nothing
                 End Try
             End If
             If Me.heartTimer Is Nothing Then
@@ -399,39 +403,38 @@ Public Class MonitorPointControl_Net
     ''' </summary>
     ''' <param name="client">客户端连接</param>
     Private Sub ReceiveMessage(ByVal client As Socket)
-        ' Each Receive of up to 1024 bytes is parsed on its own as a complete JSON array of
-        ' DataOfSensor. A sender must fit one array in a single read. Text that does not parse
+        ' The connection is read as a sequence of JSON arrays of DataOfSensor, each parsed once it
+        ' is whole, however the sends are split or joined across reads. Text that does not parse
         ' goes to the general catch and closes the connection.
         Task.Factory.StartNew(Sub()
+                                  Dim reader As New JsonTextReader(New IO.StreamReader(New NetworkStream(client), Encoding.UTF8)) With {.SupportMultipleContent = True}
                                   While True
                                       Try
-                                          Dim buffer(1023) As Byte
-                                          Dim result = client.Receive(buffer, SocketFlags.None)
-                                          ' A zero-byte read means the peer closed the connection,
-                                          ' so the task ends without calling Shutdown.
-                                          If result > 0 Then
-                                              Dim obj = Encoding.UTF8.GetString(buffer, 0, result)
-                                              Console.WriteLine(String.Format("receive data: {0}", obj))
-                                              Dim dataOfSesors = JsonConvert.DeserializeObject(Of List(Of DataOfSensor))(obj)
+                                          ' False at the end of the stream: the peer closed the
+                                          ' connection, so the task closes it without calling Shutdown.
+                                          If reader.Read() Then
+                                              Dim dataOfSesors = JsonSerializer.CreateDefault().Deserialize(Of List(Of DataOfSensor))(reader)
+                                              Console.WriteLine(String.Format("receive data: {0}", JsonConvert.SerializeObject(dataOfSesors)))
                                               Me.OnmMonitorPointDataChanged(dataOfSesors)
                                           Else
                                               '也可用 client.Connected 来判断，这样方便一点
                                               Console.WriteLine(String.Format("client:{0} offline!", client.RemoteEndPoint))
+                                              client.Close()
                                               Return
                                           End If
                                       Catch ex As SocketException
                                           '针对 Socket 操作中发生的错误：.ErrorCode 获取错误代码。这与 Windows Sockets 2 的错误代码对应。
                                           Console.WriteLine(String.Format("socket exception: {0} ", ex.Message))
-                                          ' 禁用 Socket 上的发送和接收
-                                          client.Shutdown(SocketShutdown.Both)
+                                          ' 禁用 Socket 上的发送和接收（连接已断开时不必）
+                                          If client.Connected Then client.Shutdown(SocketShutdown.Both)
                                           ' 关闭 Socket 连接并释放所有有关资源
                                           client.Close()
                                           Return
                                       Catch ex As Exception '接收过程中发生异常，应关闭 Socket 连接
                                           '除 Sockets 外的操作错误
                                           Console.WriteLine(String.Format("exception: {0} ", ex.Message))
-                                          ' 禁用 Socket 上的发送和接收
-                                          client.Shutdown(SocketShutdown.Both)
+                                          ' 禁用 Socket 上的发送和接收（连接已断开时不必）
+                                          If client.Connected Then client.Shutdown(SocketShutdown.Both)
                                           ' 关闭 Socket 连接并释放所有有关资源
                                           client.Close()
                                           Return

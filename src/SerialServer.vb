@@ -30,6 +30,8 @@ Public Class SerialServer
 
     Private heartTimer As Timer
 
+    Private ReadOnly ConnectLock As New Object
+
     Private SerialServerIsConnect As Boolean = False
 
 
@@ -97,6 +99,8 @@ Public Class SerialServer
     ''' 开始运行程序，获取数据并将之存入数据库（循环执行）。
     ''' </summary>
     Public Sub StartRun()
+        ' After a StopRun the link is built again, and with it the heartbeat timer.
+        If heartTimer Is Nothing Then ConnectSerialServer()
         State = SoftState.IsStart
         OperationIsFinished = False
         ' Runs on a thread-pool thread until State leaves IsStart; OperationIsFinished tells
@@ -168,10 +172,14 @@ Public Class SerialServer
             Thread.Sleep(1000)
         Loop
         State = SoftState.IsComplete
-        ' Disposing the timer stops reconnect attempts after a stop.
-        If (heartTimer IsNot Nothing) Then
-            heartTimer.Dispose()
-        End If
+        ' Disposing the timer stops reconnect attempts after a stop; StartRun makes a new one.
+        ' The lock waits for a connect in progress, which would otherwise make a new timer.
+        SyncLock ConnectLock
+            If (heartTimer IsNot Nothing) Then
+                heartTimer.Dispose()
+                heartTimer = Nothing
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -216,22 +224,29 @@ Public Class SerialServer
 
             End If
 
-            ' The timer is created once, whether or not the first connect worked. It first
+            ' The timer is created when there is none, whether or not the connect worked. It first
             ' fires after 1 s and then every 5 s, and it stays the only reconnect path while
             ' the loop waits.
             If (heartTimer Is Nothing) Then
                 heartTimer = New Timer(Sub(o)
-                                           If tcpServer IsNot Nothing Then
-                                               ' Socket.Connected reflects the last Send or
-                                               ' Receive, so a dropped link is only noticed after a
-                                               ' read on it has failed.
-                                               If tcpServer.Connected Then
-                                                   Exit Sub
-                                               End If
-                                           Else
+                                           ' A tick that comes while another is still connecting
+                                           ' is skipped, so one connect runs at a time.
+                                           If Not Monitor.TryEnter(ConnectLock) Then Exit Sub
+                                           Try
+                                               If tcpServer IsNot Nothing Then
+                                                   ' Socket.Connected reflects the last Send or
+                                                   ' Receive, so a dropped link is only noticed after a
+                                                   ' read on it has failed.
+                                                   If tcpServer.Connected Then
+                                                       Exit Sub
+                                                   End If
+                                               Else
 
-                                           End If
-                                           ConnectSerialServer()
+                                               End If
+                                               ConnectSerialServer()
+                                           Finally
+                                               Monitor.Exit(ConnectLock)
+                                           End Try
                                        End Sub, Nothing, 1000, 5000)
             End If
         End If
@@ -241,8 +256,8 @@ Public Class SerialServer
         Dim sensorInfor As SensorDevice.SensorDeviceInfor = getSensorInfor(old_sensorData)  '获取传感器信息
         Dim new_sensorData As SensorDevice.DataOfSensor = getSensorData(old_sensorData, sensorInfor)  '获取传感器数据
         ' Exactly 0 counts as doubtful, so both a failed read and a genuine zero reading
-        ' trigger DataVerify extra reads and a median.
-        If new_sensorData.DataOfDec = 0 Then  '如果数据校验为0，则表示没有进行数据有效性校验
+        ' trigger DataVerify extra reads and a median; with DataVerify 0 the reading is kept.
+        If new_sensorData.DataOfDec = 0 AndAlso transportRule.DataVerify > 0 Then  '如果数据校验为0，则表示没有进行数据有效性校验
             '开始进行数据发送次数及传感器误差
             Dim DataOfSensors_RereadTemp As New List(Of SensorDevice.DataOfSensor)
             For j As Integer = 0 To transportRule.DataVerify - 1
@@ -252,7 +267,7 @@ Public Class SerialServer
             new_sensorData = DataOptimization(DataOfSensors_RereadTemp)
         End If
 
-        If (Not new_sensorData.DataOfHex Is String.Empty) And (Not old_sensorData Is String.Empty) Then
+        If (Not new_sensorData.DataOfHex Is String.Empty) And (Not String.IsNullOrEmpty(old_sensorData.DataOfHex)) Then
             ' Together with the next line this is |old - new| > tolerance; a tolerance of 0 or
             ' less turns the check off. Example: tolerance 2, old 20.0, new 25.0 gives a
             ' difference of 5, so the value is reread.
@@ -539,7 +554,7 @@ Public Class SerialServer
         Dim DataOfMP As MonitorPoint.DataOfMonitorPoint = DataOptimization(PreSaveData)  '存储数据优化
 
         ' The buffer is cleared before the zero check and before the write, so a skipped or
-        ' failed save drops this window.
+        ' failed save drops this window; a failed write is logged.
         PreSaveData.Clear()   '清空预存数据集合
         If (DataOfMP.DataOfSensors.Sum(Function(x) x.DataOfDec) = 0) Then
             Exit Sub  '如果传感器数据都为0，则退出程序不并记入数据库
@@ -549,14 +564,16 @@ Public Class SerialServer
                      Dim connetsql As System.Data.SqlClient.SqlConnection = SQLHelper.ConnectSQL(DataBaseModules.dataBaseInfor.getSQlConnectCMD)  '连接数据库
                      Try
                          If connetsql IsNot Nothing Then
-                             DataBaseModules.SQLDataBase.SaveDataToSQL(connetsql, DataOfMP)  '存储数据到数据库
+                             If DataBaseModules.SQLDataBase.SaveDataToSQL(connetsql, DataOfMP) = False Then  '存储数据到数据库
+                                 ErrorLog.WriteErrorLog("0x010005", "数据存储失败！", "DigitalFactory")
+                             End If
                          Else
                              ' This task is not the UI thread, so the message box must go
                              ' through the Dispatcher.
                              Application.Current.Dispatcher.BeginInvoke(Sub() MessageBoxX.Show("数据库连接失败！无法存储数据！请检查数据库连接地址或数据库服务器是否开启！", "错误", Application.Current.MainWindow, MessageBoxButton.OK, "ErrorTheme"))
                          End If
                      Catch ex As Exception
-
+                         ErrorLog.WriteErrorLog("0x010005", ex.Message & ex.StackTrace, "DigitalFactory")
                      Finally
                          SQLHelper.closeSQL(connetsql)
                      End Try

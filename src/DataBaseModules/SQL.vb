@@ -194,8 +194,9 @@ Public Class SQLDataBase
     ''' 从SQL中读取数据类型字符串
     ''' </summary>
     Friend Shared Function getsensorCategorysFromSQL(ByVal myConnect As SqlConnection, ByVal DataBaseName As String, ByVal MonitorPointId As String) As String()
-        ' When no settings row exists, MonitorPointInfor is Nothing and the next line throws.
+        ' When no settings row exists, MonitorPointInfor is Nothing and there are no categories.
         Dim MonitorPointInfor As MonitorPointModels.MonitorPoint.MonitorPointInforX = getSettingsFromSQL(myConnect, DataBaseName, MonitorPointId)
+        If MonitorPointInfor Is Nothing Then Return New String() {}
         Dim listSensorDeviceInfor As List(Of SensorDeviceModels.SensorDevice.SensorDeviceInfor) = MonitorPointInfor.SensorDeviceList
         ' Each category appears once even when several sensors share it.
         Return (From s As SensorDeviceModels.SensorDevice.SensorDeviceInfor In listSensorDeviceInfor Select s.Category).ToArray.Distinct.ToArray

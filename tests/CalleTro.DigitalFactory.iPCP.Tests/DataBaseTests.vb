@@ -78,6 +78,7 @@ Public Class DataBaseTests
             Assert.Equal("二号车间", SQLDataBase.getSettingsFromSQL(connection, "DigitalFactory", "MP001").Name)
             Assert.Equal(3, SQLDataBase.getSettingsFromSQL(connection, "DigitalFactory", "MP001").SensorDeviceList.Count)
             Assert.Equal({"温度", "湿度"}, SQLDataBase.getsensorCategorysFromSQL(connection, "DigitalFactory", "MP002"))
+            Assert.Empty(SQLDataBase.getsensorCategorysFromSQL(connection, "DigitalFactory", "MP009"))
         End Using
     End Sub
 

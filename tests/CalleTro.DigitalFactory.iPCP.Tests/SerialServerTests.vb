@@ -78,6 +78,22 @@ Public Class SerialServerTests
     End Sub
 
     <Fact>
+    Public Sub WithoutRereadsAZeroReadingIsKeptAndPollingGoesOn()
+        _device.SetRegister(1, 0, 1125)
+        _device.SetRegister(2, 0, 250)
+        _device.SetRegister(3, 0, 0)
+        _device.Start()
+        Station.WriteSettings(_device.Port)
+        Settings.Write("comConfig.json", "{""DataSendNum"":2,""DataSendSpan"":2000,""DataVerify"":0,""WaitForData"":50}")
+        _station.Start()
+
+        Dim first = _station.WaitFor(Function(r) r("S1").ConnectStateOfDevice <> 0, 10)
+        Assert.Equal(0.0, first("S3").DataOfDec)
+        Assert.Equal(ConnectState.Connect, first("S3").ConnectStateOfDevice)
+        _station.WaitFor(Function(r) r("S3").ConnectStateOfDevice = ConnectState.Connect, 10)
+    End Sub
+
+    <Fact>
     Public Sub TheSaveTakesTheMiddleValueOfTheBufferedRoundsAndASingleRoundItsOwn()
         Dim steps As New Queue(Of UShort)({900US, 520US, 910US})
         _device.SetRegister(1, 0, 1125)
@@ -121,6 +137,33 @@ Public Class SerialServerTests
         Try
             Dim up = _station.WaitFor(Function(r) r("S1").ConnectStateOfDevice = ConnectState.Connect, 30)
             Assert.Equal(25.0, up("S2").DataOfDec, 6)
+        Finally
+            _station.Dispose()
+            device.Stop()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AfterAStopAndAStartALostLinkIsConnectedAgain()
+        Dim port = Station.FreePort()
+        Dim device As New SerialDeviceServer.SerialDeviceServer(port)
+        For Each address In {1, 2, 3}
+            device.SetRegister(address, 0, 250)
+        Next
+        device.Start()
+        Station.WriteSettings(port)
+        _station.Start()
+        _station.WaitFor(Function(r) r("S1").ConnectStateOfDevice = ConnectState.Connect)
+        _station.Server.StopRun()
+        _station.Server.StartRun()
+
+        device.Stop()
+        _station.WaitFor(Function(r) r("S1").ConnectStateOfDevice = ConnectState.UnConnect)
+        device = New SerialDeviceServer.SerialDeviceServer(port)
+        device.SetRegister(2, 0, 250)
+        device.Start()
+        Try
+            Assert.Equal(25.0, _station.WaitFor(Function(r) r("S2").ConnectStateOfDevice = ConnectState.Connect, 30)("S2").DataOfDec, 6)
         Finally
             _station.Dispose()
             device.Stop()
