@@ -52,7 +52,7 @@ Public Class DataBaseInforViews
                     .DataSaveCycle = CInt(cb_DataSaveCycle.Text)
                 }
 
-            If s_dataBaseInfor.DataBaseUserName Is String.Empty Then
+            If String.IsNullOrEmpty(s_dataBaseInfor.DataBaseUserName) Then
                 MessageBoxX.Show("必须填写数据库用户名！", "警告", Application.Current.MainWindow, MessageBoxButton.OK, "WarningTheme")
                 Exit Sub
             End If
@@ -62,7 +62,7 @@ Public Class DataBaseInforViews
                 Exit Sub
             End If
 
-            If s_dataBaseInfor.dataBaseServerName Is String.Empty Then
+            If String.IsNullOrEmpty(s_dataBaseInfor.dataBaseServerName) Then
                 MessageBoxX.Show("必须填写数据库服务器名称！", "警告", Application.Current.MainWindow, MessageBoxButton.OK, "WarningTheme")
                 Exit Sub
             End If

@@ -45,7 +45,9 @@ Public Class DataReport
             SQLHelper.closeSQL(mSqlCon)
         Else
             MessageBoxX.Show("由于无法连接数据库，初始化失败！", "错误", Nothing, MessageBoxButton.OK, "ErrorTheme")
-            Me.Close()
+            ' Closed once shown: a window closed in its constructor cannot be shown by the caller.
+            Dispatcher.BeginInvoke(New Action(AddressOf Me.Close))
+            Return
         End If
         ' By default the range runs from the first day of the current month to now.
         datePickerCtStart.SelectedDate = New Date(Today.Year, Today.Month, 1)
@@ -72,11 +74,16 @@ Public Class DataReport
             If mSqlCon IsNot Nothing Then
                 ' The query and statistics run off the UI thread, and every change to the window
                 ' goes back through Dispatcher.BeginInvoke.
+                ' A failure in the task is shown to the user.
                 Task.Run(Sub()
-                             Dim dt As DataTable = SQLDataBase.GetDataFromSQL(mSqlCon, mMonitorPointInfor.ID, SensorCategory, SqlStartTime, SqlStopTime)
-                             ' The connection opened above belongs to this task, which closes it
-                             ' once the data table is filled.
-                             SQLHelper.closeSQL(mSqlCon)
+                             Dim dt As DataTable
+                             Try
+                                 dt = SQLDataBase.GetDataFromSQL(mSqlCon, mMonitorPointInfor.ID, SensorCategory, SqlStartTime, SqlStopTime)
+                             Finally
+                                 ' The connection opened above belongs to this task, which closes it
+                                 ' once the query has run, whether or not it succeeded.
+                                 SQLHelper.closeSQL(mSqlCon)
+                             End Try
                              If dt.Rows.Count = 0 Then
                                  Dispatcher.BeginInvoke(Sub()
                                                             MessageBoxX.Show("从数据库中未获取到任何数据！", "注意", Nothing, MessageBoxButton.OK, "ErrorTheme")
@@ -154,7 +161,7 @@ Public Class DataReport
                                                             End Sub)
                                  End If
                              End If
-                         End Sub)
+                         End Sub).ContinueWith(Sub(t) Dispatcher.BeginInvoke(Sub() MessageBoxX.Show("查询数据失败！" & t.Exception.InnerException.Message, "错误", Nothing, MessageBoxButton.OK, "ErrorTheme")), TaskContinuationOptions.OnlyOnFaulted)
             Else
                 MessageBoxX.Show("数据库连接失败！请检查数据库连接地址或数据库服务器是否开启！", "错误", Nothing, MessageBoxButton.OK, "ErrorTheme")
             End If
@@ -173,7 +180,8 @@ Public Class DataReport
                                                        Dim xAxisLable As String = String.Format("{0}   {1}", "时间：", dataPoint.xAxisLable)
                                                        For i = 0 To Me.grid_LineCharts.Children.Count - 1
                                                            Dim mLineChart = TryCast(Me.grid_LineCharts.Children(i), CalleTro.Charts.LineChart)
-                                                           If mLineChart IsNot Nothing Then
+                                                           ' A chart with fewer readings than the hovered index keeps its cell.
+                                                           If mLineChart IsNot Nothing AndAlso index < mLineChart.Basedatas.yAxisDatas.Count Then
                                                                TryCast(Me.grid_StatusBar.Children(i), TextBlock).Text = String.Format("{0}   {1}", mLineChart.TitleName, mLineChart.Basedatas.yAxisDatas(index))
                                                                mLineChart.SectionValue = index
                                                            End If

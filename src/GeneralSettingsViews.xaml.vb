@@ -59,6 +59,7 @@ Public Class GeneralSettingsViews
             If File.Exists(ConfigFilePath.GeneralSettingsPath.LocalPath) Then File.Delete(ConfigFilePath.GeneralSettingsPath.LocalPath)
             File.WriteAllText(ConfigFilePath.GeneralSettingsPath.LocalPath, str)
         Catch ex As Exception
+            MessageBoxX.Show("保存失败！" & ex.Message, "错误", getSettingsWindow(), MessageBoxButton.OK, "ErrorTheme")
         End Try
     End Sub
 
@@ -105,7 +106,7 @@ Public Class GeneralSettingsViews
     Private Sub bt_ItemAddOrDel_Click(sender As Object, e As RoutedEventArgs)
         Dim itemContent As String = cb_SensorCategory.Text
 
-        If itemContent Is String.Empty Then
+        If String.IsNullOrEmpty(itemContent) Then
 
             Return
         End If
@@ -169,7 +170,7 @@ Public Class GeneralSettingsViews
 
     Private Sub cb_SensorType_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
         Dim cb_text As String = cb_SensorCategory.SelectedValue
-        If cb_text IsNot String.Empty OrElse cb_text IsNot Nothing Then
+        If Not String.IsNullOrEmpty(cb_text) Then
             bt_ItemAddOrDel.mIconFont = TextHelper.Unicode2IconFontCode("&#xe625;")
             bt_ItemAddOrDel.mIconColor = New SolidColorBrush(Media.Colors.Red)
         End If

@@ -66,8 +66,8 @@ Public Class MonitorPointInforAndSensorInforViews
         If Me.tv_MainMenu.Items.Count > 0 Then
 
             ' Only top-level (monitor point) containers are tracked. The list is rebuilt when
-            ' their count changes, after detaching the handlers from the old containers.
-            If Me.tv_MainMenu.Items.Count <> hTreeViewIitems.Count Then
+            ' the containers change, after detaching the handlers from the old containers.
+            If Me.tv_MainMenu.Items.Count <> hTreeViewIitems.Count OrElse hTreeViewIitems.Any(Function(h) Me.tv_MainMenu.ItemContainerGenerator.ContainerFromItem(h.DataContext) IsNot h) Then
 
                 If hTreeViewIitems.Count > 0 Then
                     For hIndex = 0 To hTreeViewIitems.Count - 1
@@ -340,14 +340,15 @@ Public Class MonitorPointInforAndSensorInforViews
             End If
 
         Catch ex As Exception
-            ' Every failure is only logged, and the user sees no message. Commands built before
-            ' the failure remain on the in-memory items.
+            ' Every failure is logged and shown to the user. Commands built before the failure
+            ' remain on the in-memory items.
             ErrorLog.WriteErrorLog("0x0005", ex.Message, "数字工厂")
+            MessageBoxX.Show("保存失败！" & ex.Message, "错误", getSettingsWindow(), MessageBoxButton.OK, "ErrorTheme")
         End Try
     End Sub
 
     Private Function CheckMonitorPointInforIsComplete(itemData As MonitorPointInfor) As Boolean
-        If itemData.Name Is String.Empty Then
+        If String.IsNullOrEmpty(itemData.Name) Then
             Return False
         End If
 
@@ -358,17 +359,17 @@ Public Class MonitorPointInforAndSensorInforViews
                 Return False
             End If
 
-            If itemData.LEDDisplayCardType Is String.Empty Then
+            If String.IsNullOrEmpty(itemData.LEDDisplayCardType) Then
                 Return False
             End If
 
-            If itemData.IPAddressOfLEDDisplay Is String.Empty Then
+            If String.IsNullOrEmpty(itemData.IPAddressOfLEDDisplay) Then
                 Return False
             End If
         End If
 
         If itemData.ClientDisplayIsEnable Then
-            If itemData.IPAddressOfClientDisplay Is String.Empty Then
+            If String.IsNullOrEmpty(itemData.IPAddressOfClientDisplay) Then
                 Return False
             End If
 
@@ -385,7 +386,7 @@ Public Class MonitorPointInforAndSensorInforViews
     ''' ranges must be above zero.
     ''' </summary>
     Private Function CheckSensorDeviceInforIsComplete(itemData As SensorDeviceInfor) As Boolean
-        If itemData.Name Is String.Empty Then
+        If String.IsNullOrEmpty(itemData.Name) Then
             Return False
         End If
 
@@ -397,7 +398,7 @@ Public Class MonitorPointInforAndSensorInforViews
             Return False
         End If
 
-        If itemData.Category Is String.Empty Then
+        If String.IsNullOrEmpty(itemData.Category) Then
             Return False
         End If
 
@@ -409,15 +410,15 @@ Public Class MonitorPointInforAndSensorInforViews
             Return False
         End If
 
-        If itemData.DeviceCommand.RegisterAddress Is String.Empty Then
+        If String.IsNullOrEmpty(itemData.DeviceCommand.RegisterAddress) Then
             Return False
         End If
 
-        If itemData.DeviceCommand.DataAmount Is String.Empty Then
+        If String.IsNullOrEmpty(itemData.DeviceCommand.DataAmount) Then
             Return False
         End If
 
-        If itemData.DataCodeFormat.DefMeasureDataSize Is String.Empty Then
+        If String.IsNullOrEmpty(itemData.DataCodeFormat.DefMeasureDataSize) Then
             Return False
         End If
 

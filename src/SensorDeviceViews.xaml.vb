@@ -19,7 +19,7 @@ Public Class SensorDeviceViews
         cb_RegisterAddress.SelectedIndex = 0
         cb_DataAmount.ItemsSource = New String() {"0001", "0002", "0003", "0004"}
         cb_DataAmount.SelectedIndex = 0
-        cb_DefMeasureDataSize.ItemsSource = New String() {"02", "04", "06", "06"}
+        cb_DefMeasureDataSize.ItemsSource = New String() {"02", "04", "06", "08"}
         cb_DefMeasureDataSize.SelectedIndex = 0
         '传感器类别
         cb_SensorCategory.ItemsSource = GeneralSettings.getSensorCategorys.SensorCategory
