@@ -414,7 +414,7 @@ Public Class MonitorPointControl_Net
                                           ' connection, so the task closes it without calling Shutdown.
                                           If reader.Read() Then
                                               Dim dataOfSesors = JsonSerializer.CreateDefault().Deserialize(Of List(Of DataOfSensor))(reader)
-                                              Console.WriteLine(String.Format("receive data: {0}", JsonConvert.SerializeObject(dataOfSesors)))
+                                              Console.WriteLine(String.Format("receive data: {0} sensors", dataOfSesors.Count))
                                               Me.OnmMonitorPointDataChanged(dataOfSesors)
                                           Else
                                               '也可用 client.Connected 来判断，这样方便一点
