@@ -154,10 +154,10 @@ Public Class DataReport
                                                                 ' One extra status cell after the chart cells holds
                                                                 ' the time label. Its column equals the number of
                                                                 ' charts.
-                                                                Dim statusBar1 As New TextBlock With {.VerticalAlignment = VerticalAlignment.Center, .HorizontalAlignment = HorizontalAlignment.Left}
-                                                                grid_StatusBar.Children.Add(statusBar1)
+                                                                Dim timeStatusBar As New TextBlock With {.VerticalAlignment = VerticalAlignment.Center, .HorizontalAlignment = HorizontalAlignment.Left}
+                                                                grid_StatusBar.Children.Add(timeStatusBar)
                                                                 grid_StatusBar.ColumnDefinitions.Add(New ColumnDefinition)
-                                                                Grid.SetColumn(statusBar1, grid_LineCharts.Children.Count)
+                                                                Grid.SetColumn(timeStatusBar, grid_LineCharts.Children.Count)
                                                             End Sub)
                                  End If
                              End If

@@ -37,14 +37,14 @@ Public Class DrawImage
             formatst.LineAlignment = StringAlignment.Center               '垂直居中
             formatst.Alignment = StringAlignment.Near                    '靠左
 
-            Dim SensorDeviceInforDataOfSensor As SensorDeviceModels.SensorDevice.DataOfSensor
+            Dim SensorData As SensorDeviceModels.SensorDevice.DataOfSensor
             Dim SensorDeviceInfor As SensorDeviceModels.SensorDevice.SensorDeviceInfor
 
             Dim intYlist As Integer = 0        '画布上的Y轴
             For i As Integer = 0 To Math.Min(txtRowCount, monitorPointData.DataOfSensors.Count) - 1
-                SensorDeviceInforDataOfSensor = monitorPointData.DataOfSensors(i)
+                SensorData = monitorPointData.DataOfSensors(i)
 
-                SensorDeviceInfor = monitorPointInfor.SensorDeviceList.Find(Function(f As SensorDeviceModels.SensorDevice.SensorDeviceInfor) f.ID = SensorDeviceInforDataOfSensor.ID)
+                SensorDeviceInfor = monitorPointInfor.SensorDeviceList.Find(Function(f As SensorDeviceModels.SensorDevice.SensorDeviceInfor) f.ID = SensorData.ID)
 
                 ' Y advances before drawing, so value rows start at 20, 40 and 60. Labels in
                 ' DrawBasicImage step by 21 (21, 42, 63), so the third value sits 3 px above its
@@ -53,14 +53,14 @@ Public Class DrawImage
                 ' Values fill the right half, from x 64 to 128. Labels fill the left half,
                 ' right-aligned against them.
                 Dim rect As RectangleF = New RectangleF(New Point(TitleWidth, intYlist), New Size(TitleWidth, FontHeight))         '数据显示位置
-                Dim tempUnitName As String = Common.EnumHelper.GetDescriptionByEnum(SensorDeviceInforDataOfSensor.Unit)
+                Dim tempUnitName As String = Common.EnumHelper.GetDescriptionByEnum(SensorData.Unit)
                 ' A unit whose description is "无" gets no suffix after the number.
                 If tempUnitName = "无" Then tempUnitName = ""
-                Dim tempContext As String = $"{SensorDeviceInforDataOfSensor.DataOfDec} {tempUnitName}"
+                Dim tempContext As String = $"{SensorData.DataOfDec} {tempUnitName}"
                 ' Values equal to MinRangeOfCriterionData or MaxRangeOfCriterionData count as in
                 ' range. SensorDeviceInfor is Nothing when no device in SensorDeviceList has this
                 ' sensor's ID; such a value has no range and is drawn as in range.
-                If SensorDeviceInfor IsNot Nothing AndAlso (SensorDeviceInforDataOfSensor.DataOfDec > SensorDeviceInfor.MaxRangeOfCriterionData Or SensorDeviceInforDataOfSensor.DataOfDec < SensorDeviceInfor.MinRangeOfCriterionData) Then
+                If SensorDeviceInfor IsNot Nothing AndAlso (SensorData.DataOfDec > SensorDeviceInfor.MaxRangeOfCriterionData Or SensorData.DataOfDec < SensorDeviceInfor.MinRangeOfCriterionData) Then
                     forecolor = OutRangeColor
                     ' In Exceeding mode an out-of-range value leaves its cell blank. Any other
                     ' ImageType draws nothing for that row either.

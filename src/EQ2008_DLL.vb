@@ -103,17 +103,17 @@ Public Class EQ2008_DLL
                     bmp = New Bitmap(bmp, New Size(iWidth, iHeight))
                     Dim ms = New IO.MemoryStream
                     bmp.Save(ms, System.Drawing.Imaging.ImageFormat.Png)
-                    Dim bmp1 = New Bitmap(ms)
+                    Dim pngBitmap = New Bitmap(ms)
                     ' GetHbitmap creates a new GDI bitmap that the caller owns. It is released
                     ' with DeleteObject after the send, so each frame does not leave a GDI
                     ' handle behind.
-                    Dim p = bmp1.GetHbitmap()
-                    Dim sendSuccess = EQ2008_DLL.User_RealtimeSendData(CardID, iDestX, iDestY, iWidth, iHeight, p)
+                    Dim hBitmap = pngBitmap.GetHbitmap()
+                    Dim sendSuccess = EQ2008_DLL.User_RealtimeSendData(CardID, iDestX, iDestY, iWidth, iHeight, hBitmap)
 
-                    bmp1.Dispose()
+                    pngBitmap.Dispose()
                     ms.Dispose()
                     bmp.Dispose()
-                    EQ2008_DLL.DeleteObject(p)
+                    EQ2008_DLL.DeleteObject(hBitmap)
                 End If
             Catch ex As Exception
                 ErrorLog.WriteErrorLog("0x030001", ex.Message + ex.StackTrace, "DigitalFactory")

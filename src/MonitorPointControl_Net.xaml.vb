@@ -304,20 +304,19 @@ Public Class MonitorPointControl_Net
     Private Function getSensorControl(ByVal container As Object, ByVal ID As String) As SensorControl
         Dim count = Media.VisualTreeHelper.GetChildrenCount(TryCast(container, DependencyObject))
         For item = 0 To count - 1
-            Dim objc As Object = Media.VisualTreeHelper.GetChild(TryCast(container, DependencyObject), item)
-            Dim o = objc.FindName(ID)
-            If TypeOf o Is SensorControl Then
-                Dim objelement = objc.FindName(ID)
-                Return TryCast(objelement, SensorControl)
+            Dim sensorGroup As Object = Media.VisualTreeHelper.GetChild(TryCast(container, DependencyObject), item)
+            Dim element = sensorGroup.FindName(ID)
+            If TypeOf element Is SensorControl Then
+                Return TryCast(element, SensorControl)
             End If
         Next
         Return Nothing
     End Function
     Private Sub OpenChart(sender As Object, e As Input.MouseButtonEventArgs)
-        Dim MonitorPoint = TryCast(sender, MonitorPointControl_Net)
+        Dim monitorPointControl = TryCast(sender, MonitorPointControl_Net)
         ' mMPInfor is Nothing when loading the settings failed, so no report window opens.
-        If MonitorPoint.mMPInfor Is Nothing Then Exit Sub
-        Dim dataReportWindow = New DataReport(getSQLConnectCommand(MonitorPoint.dBInfor), MonitorPoint.mMPInfor)
+        If monitorPointControl.mMPInfor Is Nothing Then Exit Sub
+        Dim dataReportWindow = New DataReport(getSQLConnectCommand(monitorPointControl.dBInfor), monitorPointControl.mMPInfor)
         dataReportWindow.ShowDialog()
     End Sub
     ''' <summary>

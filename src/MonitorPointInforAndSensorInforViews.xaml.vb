@@ -54,10 +54,10 @@ Public Class MonitorPointInforAndSensorInforViews
     ''' Items are copied into the bound collection so the tree shows them.
     ''' </summary>
     Private Sub Page_Loaded(sender As Object, e As RoutedEventArgs)
-        Dim hFrequency As List(Of MonitorPointInfor) = getMonitorPoints()
-        If hFrequency.Count > 0 Then
-            For hIndex As Integer = 0 To hFrequency.Count - 1
-                monitorPointList.Add(hFrequency.Item(hIndex))
+        Dim hMonitorPoints As List(Of MonitorPointInfor) = getMonitorPoints()
+        If hMonitorPoints.Count > 0 Then
+            For hIndex As Integer = 0 To hMonitorPoints.Count - 1
+                monitorPointList.Add(hMonitorPoints.Item(hIndex))
             Next
         End If
     End Sub

@@ -26,30 +26,30 @@ Public Class MonitorPointViews
             ' This walks two levels: the StackPanels of grid_LedDisplay and their direct children.
             ' Deeper elements are not touched.
             For i As Integer = 0 To VisualTreeHelper.GetChildrenCount(grid_LedDisplay) - 1
-                Dim point As System.Windows.DependencyObject = VisualTreeHelper.GetChild(grid_LedDisplay, i)
-                For j As Integer = 0 To VisualTreeHelper.GetChildrenCount(point) - 1
-                    Dim subPoint As Object = VisualTreeHelper.GetChild(point, j)
+                Dim panel As System.Windows.DependencyObject = VisualTreeHelper.GetChild(grid_LedDisplay, i)
+                For j As Integer = 0 To VisualTreeHelper.GetChildrenCount(panel) - 1
+                    Dim child As Object = VisualTreeHelper.GetChild(panel, j)
                     ' Only the LED enable checkbox stays enabled, so it can turn the fields back
                     ' on. Because the test compares types, any other CheckBox in this grid would
                     ' be skipped as well.
-                    If subPoint.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
-                        subPoint.IsEnabled = True
-                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBlock) Then
-                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Black)
+                    If child.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
+                        child.IsEnabled = True
+                        If child.GetType Is GetType(System.Windows.Controls.TextBlock) Then
+                            child.Foreground = New SolidColorBrush(Media.Colors.Black)
                         End If
 
-                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBox) Then
-                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Black)
+                        If child.GetType Is GetType(System.Windows.Controls.TextBox) Then
+                            child.Foreground = New SolidColorBrush(Media.Colors.Black)
                         End If
 
-                        If subPoint.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
-                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Black)
+                        If child.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
+                            child.Foreground = New SolidColorBrush(Media.Colors.Black)
                         End If
 
-                        If subPoint.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
+                        If child.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
                             ' mIPAddressBox takes its digit colour from mNumberColor rather than
                             ' Foreground.
-                            subPoint.mNumberColor = New SolidColorBrush(Media.Colors.Black)
+                            child.mNumberColor = New SolidColorBrush(Media.Colors.Black)
                         End If
 
                     End If
@@ -58,25 +58,25 @@ Public Class MonitorPointViews
             Next
         Else
             For i As Integer = 0 To VisualTreeHelper.GetChildrenCount(grid_LedDisplay) - 1
-                Dim point As System.Windows.DependencyObject = VisualTreeHelper.GetChild(grid_LedDisplay, i)
-                For j As Integer = 0 To VisualTreeHelper.GetChildrenCount(point) - 1
-                    Dim subPoint As Object = VisualTreeHelper.GetChild(point, j)
-                    If subPoint.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
-                        subPoint.IsEnabled = False
-                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBlock) Then
-                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Gray)
+                Dim panel As System.Windows.DependencyObject = VisualTreeHelper.GetChild(grid_LedDisplay, i)
+                For j As Integer = 0 To VisualTreeHelper.GetChildrenCount(panel) - 1
+                    Dim child As Object = VisualTreeHelper.GetChild(panel, j)
+                    If child.GetType IsNot (cb_LEDDisplayIsEnable.GetType) Then
+                        child.IsEnabled = False
+                        If child.GetType Is GetType(System.Windows.Controls.TextBlock) Then
+                            child.Foreground = New SolidColorBrush(Media.Colors.Gray)
                         End If
 
-                        If subPoint.GetType Is GetType(System.Windows.Controls.TextBox) Then
-                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Gray)
+                        If child.GetType Is GetType(System.Windows.Controls.TextBox) Then
+                            child.Foreground = New SolidColorBrush(Media.Colors.Gray)
                         End If
 
-                        If subPoint.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
-                            subPoint.Foreground = New SolidColorBrush(Media.Colors.Gray)
+                        If child.GetType Is GetType(CalleTro.Controls.mNumericUpDown) Then
+                            child.Foreground = New SolidColorBrush(Media.Colors.Gray)
                         End If
 
-                        If subPoint.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
-                            subPoint.mNumberColor = New SolidColorBrush(Media.Colors.Gray)
+                        If child.GetType Is GetType(CalleTro.Controls.mIPAddressBox) Then
+                            child.mNumberColor = New SolidColorBrush(Media.Colors.Gray)
                         End If
                     End If
 

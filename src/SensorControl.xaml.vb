@@ -63,53 +63,53 @@ Partial Public Class SensorControl
 
 
     Private Shared Sub OnmTitleBackgroundColorChanged(sender As System.Windows.DependencyObject, e As System.Windows.DependencyPropertyChangedEventArgs)
-        Dim MPC As SensorControl = TryCast(sender, SensorControl)
-        MPC.bd_TileBackground.Background = e.NewValue
+        Dim Sensor As SensorControl = TryCast(sender, SensorControl)
+        Sensor.bd_TileBackground.Background = e.NewValue
     End Sub
 
     Private Shared Sub OnmSensorInforChanged(sender As System.Windows.DependencyObject, e As System.Windows.DependencyPropertyChangedEventArgs)
-        Dim MPC As SensorControl = TryCast(sender, SensorControl)
+        Dim Sensor As SensorControl = TryCast(sender, SensorControl)
         ' Text updates are queued on the dispatcher rather than applied inside the callback,
         ' so the title and range appear only after the current dispatcher work finishes.
-        MPC.Dispatcher.BeginInvoke(
+        Sensor.Dispatcher.BeginInvoke(
             Sub()
                 Dim SensorInfor As SensorDeviceInfor = TryCast(e.NewValue, SensorDeviceInfor)
-                MPC.tb_Title.Text = SensorInfor.Name
-                MPC.tb_Range.Text = String.Format("范围：{0} - {1}", SensorInfor.MinRangeOfCriterionData, SensorInfor.MaxRangeOfCriterionData)
+                Sensor.tb_Title.Text = SensorInfor.Name
+                Sensor.tb_Range.Text = String.Format("范围：{0} - {1}", SensorInfor.MinRangeOfCriterionData, SensorInfor.MaxRangeOfCriterionData)
             End Sub)
     End Sub
 
     Private Shared Sub OnmDataOfSensorChanged(sender As System.Windows.DependencyObject, e As System.Windows.DependencyPropertyChangedEventArgs)
-        Dim MPC As SensorControl = TryCast(sender, SensorControl)
-        MPC.Dispatcher.BeginInvoke(
+        Dim Sensor As SensorControl = TryCast(sender, SensorControl)
+        Sensor.Dispatcher.BeginInvoke(
             Sub()
                 Dim DataOfSensor As DataOfSensor = TryCast(e.NewValue, DataOfSensor)
                 Dim Unit As String = EnumHelper.GetDescriptionByEnum(DataOfSensor.Unit)
                 ' The enum description "无" marks a unitless reading; blanking it leaves just
                 ' the number (and a trailing space).
                 If Unit = "无" Then Unit = ""
-                MPC.tb_SensorValue.Text = String.Format("{0} {1}", DataOfSensor.DataOfDec, Unit)
+                Sensor.tb_SensorValue.Text = String.Format("{0} {1}", DataOfSensor.DataOfDec, Unit)
                 ' The text length has just changed, so the font is refitted to the value
                 ' border.
-                MPC.tb_SensorValue.FontSize = MPC.AutoFontSize(MPC.tb_SensorValue, MPC.bd_Value)
+                Sensor.tb_SensorValue.FontSize = Sensor.AutoFontSize(Sensor.tb_SensorValue, Sensor.bd_Value)
 
                 ' The check is inclusive: with a range of 10 - 50, readings of 10 and 50 are
                 ' green and 50.1 is red. It reads mSensorInfor when the queued update runs, so
                 ' the sensor info should be set before data arrives.
-                If DataOfSensor.DataOfDec > MPC.mSensorInfor.MaxRangeOfCriterionData OrElse DataOfSensor.DataOfDec < MPC.mSensorInfor.MinRangeOfCriterionData Then
-                    MPC.tb_SensorValue.Foreground = MPC.OutRangeColor
+                If DataOfSensor.DataOfDec > Sensor.mSensorInfor.MaxRangeOfCriterionData OrElse DataOfSensor.DataOfDec < Sensor.mSensorInfor.MinRangeOfCriterionData Then
+                    Sensor.tb_SensorValue.Foreground = Sensor.OutRangeColor
                 Else
-                    MPC.tb_SensorValue.Foreground = MPC.InRangeColor
-                    MPC.tb_SensorValue.Visibility = Visibility.Visible
+                    Sensor.tb_SensorValue.Foreground = Sensor.InRangeColor
+                    Sensor.tb_SensorValue.Visibility = Visibility.Visible
                 End If
 
                 ' Any other connection state keeps whatever style the indicator already has.
                 ' FindResource throws if the named style cannot be found.
                 Select Case DataOfSensor.ConnectStateOfDevice
                     Case ConnectState.Connect
-                        MPC.tb_ConnectState.Style = TryCast(MPC.FindResource("textBlockStyle_Connect"), Style)
+                        Sensor.tb_ConnectState.Style = TryCast(Sensor.FindResource("textBlockStyle_Connect"), Style)
                     Case ConnectState.UnConnect
-                        MPC.tb_ConnectState.Style = TryCast(MPC.FindResource("textBlockStyle_UnConnect"), Style)
+                        Sensor.tb_ConnectState.Style = TryCast(Sensor.FindResource("textBlockStyle_UnConnect"), Style)
                 End Select
             End Sub)
     End Sub

@@ -19,7 +19,7 @@ Partial Public Class SensorGroupControl
     ''' <summary>
     ''' The default list is one shared instance for every group that never sets this property.
     ''' </summary>
-    Public Shared mSensosInforProperty As DependencyProperty = DependencyProperty.Register(
+    Public Shared mSensorsInforProperty As DependencyProperty = DependencyProperty.Register(
         "mSensorsInfor", GetType(List(Of SensorDeviceInfor)), GetType(SensorGroupControl), New PropertyMetadata(New List(Of SensorDeviceInfor), AddressOf OnmSensorsInforChanged))
 
 
@@ -51,10 +51,10 @@ Partial Public Class SensorGroupControl
 
     Public Property mSensorsInfor As List(Of SensorDeviceInfor)
         Get
-            Return GetValue(mSensosInforProperty)
+            Return GetValue(mSensorsInforProperty)
         End Get
         Set(value As List(Of SensorDeviceInfor))
-            SetValue(mSensosInforProperty, value)
+            SetValue(mSensorsInforProperty, value)
         End Set
     End Property
 

@@ -46,9 +46,9 @@ Public Class SettingsViews
         End If
         ' This runs before the Create_Default calls. CreateDirectory also makes the missing
         ' parent folder.
-        Dim ConfigFilePath = Path.Combine(DirectoryHelper.getFolderPath_Roaming, String.Format("{0}\{1}", "CalleTro", "DigitalFactory"))
-        If Not Directory.Exists(ConfigFilePath) Then
-            Directory.CreateDirectory(ConfigFilePath)
+        Dim ConfigFolderPath = Path.Combine(DirectoryHelper.getFolderPath_Roaming, String.Format("{0}\{1}", "CalleTro", "DigitalFactory"))
+        If Not Directory.Exists(ConfigFolderPath) Then
+            Directory.CreateDirectory(ConfigFolderPath)
         End If
         ' The defaults are created before main_Menu below reads the general settings.
         GeneralSettings.Create_DefaultGeneralSetting()
