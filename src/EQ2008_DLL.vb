@@ -127,7 +127,7 @@ Public Class EQ2008_DLL
     Public Sub sendText(CardID As Integer, text As String)
 
         Try
-            Dim pFontInfo As EQ2008_DataStruct.User_FontSet = FontInfomation(g_iRed)
+            Dim pFontInfo As EQ2008_DataStruct.User_FontSet = FontInformation(g_iRed)
             Dim iDestX = 0
             ' Text starts 82 pixels down, which leaves the bottom 14 rows of the 96-row screen
             ' for the size-10 font.
@@ -204,7 +204,7 @@ Public Class EQ2008_DLL
         End Using
     End Function
 
-    Private Function FontInfomation(
+    Private Function FontInformation(
         fontColor As Integer
         ) As EQ2008_DataStruct.User_FontSet
 

@@ -79,7 +79,7 @@ Public Class MonitorPointControl_Local
 
 #Region "ui相关元素定义"
     Private txtList As List(Of String) = New List(Of String)
-    Private buttomText As String
+    Private bottomText As String
     Private iNext As Integer = 0
     ''' <summary>
     ''' Maximum width in pixels of one caption line, as measured by TextRenderer in 宋体 8 pt.
@@ -322,7 +322,7 @@ Public Class MonitorPointControl_Local
                         ' The first caption is shown until the text timer advances.
                         txtList = _mMPInfor.TextOfLEDDisplay.Split("/").ToList
                         If txtList.Count > 0 Then
-                            buttomText = txtList(0)
+                            bottomText = txtList(0)
                         End If
                     End If
 
@@ -597,9 +597,9 @@ Public Class MonitorPointControl_Local
                                                                     Next
                                                                     Return 0
                                                                 End Function
-                        Dim vlue As Double = getSensorValue()
+                        Dim value As Double = getSensorValue()
 
-                        Dim m_txt As String = $"{ s_SensorDevice.Category }{ s_SensorDevice.Name }：{ vlue }{ unit }"
+                        Dim m_txt As String = $"{ s_SensorDevice.Category }{ s_SensorDevice.Name }：{ value }{ unit }"
                         txtList.Add(m_txt)
                     Next
                 End If
@@ -614,13 +614,13 @@ Public Class MonitorPointControl_Local
                 ' shows a steady image. When exceeding, the board flips between the normal and the
                 ' exceeding picture each second.
                 If Not isStandardExceedingExist Then
-                    Dim image As Drawing.Bitmap = DrawImage.DrawDataImage(_mMPInfor, monitorPointData, buttomText, Enums.LedImageType.normal)
+                    Dim image As Drawing.Bitmap = DrawImage.DrawDataImage(_mMPInfor, monitorPointData, bottomText, Enums.LedImageType.normal)
                     mImageTimer.normalImage = image
                     mImageTimer.ExceedingImage = image
 
                 Else
-                    mImageTimer.normalImage = DrawImage.DrawDataImage(_mMPInfor, monitorPointData, buttomText, Enums.LedImageType.normal)
-                    mImageTimer.ExceedingImage = DrawImage.DrawDataImage(_mMPInfor, monitorPointData, buttomText, Enums.LedImageType.Exceeding)
+                    mImageTimer.normalImage = DrawImage.DrawDataImage(_mMPInfor, monitorPointData, bottomText, Enums.LedImageType.normal)
+                    mImageTimer.ExceedingImage = DrawImage.DrawDataImage(_mMPInfor, monitorPointData, bottomText, Enums.LedImageType.Exceeding)
 
                 End If
                 ' Tells the text timer to move to the next caption on its next tick, so captions
@@ -636,8 +636,8 @@ Public Class MonitorPointControl_Local
     ''' category, for an element registered under the sensor ID. Returns Nothing when none matches.
     ''' </summary>
     Private Function getSensorControl(ByVal control As Object, ByVal ID As String) As SensorControl
-        Dim mchildernCount As Integer = System.Windows.Media.VisualTreeHelper.GetChildrenCount(TryCast(control, DependencyObject))
-        For position As Integer = 0 To mchildernCount - 1
+        Dim mChildrenCount As Integer = System.Windows.Media.VisualTreeHelper.GetChildrenCount(TryCast(control, DependencyObject))
+        For position As Integer = 0 To mChildrenCount - 1
             Dim m_parent As Object = System.Windows.Media.VisualTreeHelper.GetChild(TryCast(control, DependencyObject), position)
             Dim p_parent = m_parent
             Dim m_sensorControl = p_parent.FindName(ID)
@@ -752,10 +752,10 @@ Public Class MonitorPointControl_Local
                 If iNext >= txtCount Then
                     iNext = 0
                 End If
-                buttomText = txtList(iNext)
+                bottomText = txtList(iNext)
                 txtIsEndOfUse = False
             Else
-                buttomText = txtList(iNext)
+                bottomText = txtList(iNext)
             End If
 
 

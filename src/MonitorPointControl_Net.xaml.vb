@@ -412,9 +412,9 @@ Public Class MonitorPointControl_Net
                                           ' False at the end of the stream: the peer closed the
                                           ' connection, so the task closes it without calling Shutdown.
                                           If reader.Read() Then
-                                              Dim dataOfSesors = JsonSerializer.CreateDefault().Deserialize(Of List(Of DataOfSensor))(reader)
-                                              Console.WriteLine(String.Format("receive data: {0} sensors", dataOfSesors.Count))
-                                              Me.OnmMonitorPointDataChanged(dataOfSesors)
+                                              Dim dataOfSensors = JsonSerializer.CreateDefault().Deserialize(Of List(Of DataOfSensor))(reader)
+                                              Console.WriteLine(String.Format("receive data: {0} sensors", dataOfSensors.Count))
+                                              Me.OnmMonitorPointDataChanged(dataOfSensors)
                                           Else
                                               '也可用 client.Connected 来判断，这样方便一点
                                               Console.WriteLine(String.Format("client:{0} offline!", client.RemoteEndPoint))

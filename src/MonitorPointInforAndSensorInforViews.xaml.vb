@@ -22,7 +22,7 @@ Public Class MonitorPointInforAndSensorInforViews
     ''' <summary>
     ''' Stack Panel页面上显示树形控件里所有的Item
     ''' </summary>
-    Private hTreeViewIitems As New List(Of TreeViewItem)
+    Private hTreeViewItems As New List(Of TreeViewItem)
 
     Public Property dUIData As Object
 
@@ -67,25 +67,25 @@ Public Class MonitorPointInforAndSensorInforViews
 
             ' Only top-level (monitor point) containers are tracked. The list is rebuilt when
             ' the containers change, after detaching the handlers from the old containers.
-            If Me.tv_MainMenu.Items.Count <> hTreeViewIitems.Count OrElse hTreeViewIitems.Any(Function(h) Me.tv_MainMenu.ItemContainerGenerator.ContainerFromItem(h.DataContext) IsNot h) Then
+            If Me.tv_MainMenu.Items.Count <> hTreeViewItems.Count OrElse hTreeViewItems.Any(Function(h) Me.tv_MainMenu.ItemContainerGenerator.ContainerFromItem(h.DataContext) IsNot h) Then
 
-                If hTreeViewIitems.Count > 0 Then
-                    For hIndex = 0 To hTreeViewIitems.Count - 1
-                        Dim hToggleButton As ToggleButton = TryCast(hTreeViewIitems.Item(hIndex).Template.FindName("Expander", hTreeViewIitems.Item(hIndex)), ToggleButton)
+                If hTreeViewItems.Count > 0 Then
+                    For hIndex = 0 To hTreeViewItems.Count - 1
+                        Dim hToggleButton As ToggleButton = TryCast(hTreeViewItems.Item(hIndex).Template.FindName("Expander", hTreeViewItems.Item(hIndex)), ToggleButton)
                         RemoveHandler hToggleButton.Click, AddressOf AutoCollapseTreeview
                     Next
                 End If
 
-                hTreeViewIitems = New List(Of TreeViewItem)()
+                hTreeViewItems = New List(Of TreeViewItem)()
                 For Each item In Me.tv_MainMenu.Items
                     Dim treeItem = CType(Me.tv_MainMenu.ItemContainerGenerator.ContainerFromItem(item), TreeViewItem)
-                    hTreeViewIitems.Add(treeItem)
+                    hTreeViewItems.Add(treeItem)
                 Next
             End If
 
-            If hTreeViewIitems.Count > 0 Then
-                For hIndex = 0 To hTreeViewIitems.Count - 1
-                    Dim hToggleButton As ToggleButton = TryCast(hTreeViewIitems.Item(hIndex).Template.FindName("Expander", hTreeViewIitems.Item(hIndex)), ToggleButton)
+            If hTreeViewItems.Count > 0 Then
+                For hIndex = 0 To hTreeViewItems.Count - 1
+                    Dim hToggleButton As ToggleButton = TryCast(hTreeViewItems.Item(hIndex).Template.FindName("Expander", hTreeViewItems.Item(hIndex)), ToggleButton)
                     ' Removing before adding keeps exactly one handler per expander across
                     ' repeated selections.
                     RemoveHandler hToggleButton.Click, AddressOf AutoCollapseTreeview
@@ -497,8 +497,8 @@ Public Class MonitorPointInforAndSensorInforViews
     ''' clicked. Because of this, clicking an already expanded item's expander leaves it expanded.
     ''' </summary>
     Private Sub AutoCollapseTreeview(sender As Object, e As RoutedEventArgs)
-        For hIndex = 0 To hTreeViewIitems.Count - 1
-            hTreeViewIitems.Item(hIndex).IsExpanded = False
+        For hIndex = 0 To hTreeViewItems.Count - 1
+            hTreeViewItems.Item(hIndex).IsExpanded = False
         Next
         Dim depObj As DependencyObject = TryCast(e.OriginalSource, DependencyObject)
         ' Walks up the visual tree from the clicked part to its TreeViewItem. If none is found,
