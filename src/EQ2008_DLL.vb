@@ -108,7 +108,7 @@ Public Class EQ2008_DLL
                     ' with DeleteObject after the send, so each frame does not leave a GDI
                     ' handle behind.
                     Dim hBitmap = pngBitmap.GetHbitmap()
-                    Dim sendSuccess = EQ2008_DLL.User_RealtimeSendData(CardID, iDestX, iDestY, iWidth, iHeight, hBitmap)
+                    EQ2008_DLL.User_RealtimeSendData(CardID, iDestX, iDestY, iWidth, iHeight, hBitmap)
 
                     pngBitmap.Dispose()
                     ms.Dispose()
@@ -282,7 +282,6 @@ Public Class EQ2008_DLL
             End If
             Dim fs As IO.FileStream = IO.File.Create(iniSettingsFilePath)
             fs.Dispose()
-            Dim iniContent = IO.File.ReadAllText(iniSettingsFilePath, System.Text.Encoding.Unicode)
             IO.File.WriteAllText(iniSettingsFilePath, allContent, System.Text.Encoding.Unicode)
         End If
     End Sub

@@ -150,7 +150,7 @@ Public Class MonitorPointControl_Local
     Private Sub tb_MonitorPointName_SizeChanged(sender As Object, e As SizeChangedEventArgs)
         Try
             Dim parent As DependencyObject = TryCast(e.OriginalSource, DependencyObject)
-            While parent IsNot Nothing AndAlso Not parent.[GetType]() Is GetType(MonitorPointControl_Net)
+            While parent IsNot Nothing AndAlso Not parent.GetType() Is GetType(MonitorPointControl_Net)
                 parent = System.Windows.Media.VisualTreeHelper.GetParent(parent)
             End While
             Dim con As MonitorPointControl_Net = TryCast(parent, MonitorPointControl_Net)
@@ -639,12 +639,9 @@ Public Class MonitorPointControl_Local
         Dim mChildrenCount As Integer = System.Windows.Media.VisualTreeHelper.GetChildrenCount(TryCast(control, DependencyObject))
         For position As Integer = 0 To mChildrenCount - 1
             Dim m_parent As Object = System.Windows.Media.VisualTreeHelper.GetChild(TryCast(control, DependencyObject), position)
-            Dim p_parent = m_parent
-            Dim m_sensorControl = p_parent.FindName(ID)
+            Dim m_sensorControl = m_parent.FindName(ID)
             If TypeOf m_sensorControl Is SensorControl Then
-                Dim p_sensorGroup = m_parent
-                Dim m_sensor = p_sensorGroup.FindName(ID)
-                Return TryCast(m_sensor, SensorControl)
+                Return TryCast(m_sensorControl, SensorControl)
             End If
         Next
         Return Nothing

@@ -5,7 +5,7 @@ Imports CalleTro.DigitalFactory.iPCP.Enums
 Public Class MonitorPointViews
     Public Sub New()
 
-        ' This 调用是设计器所必需的。
+        ' 此调用是设计器所必需的。
         InitializeComponent()
 
         ' 在 InitializeComponent() 调用之后添加任何初始化。

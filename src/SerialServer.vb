@@ -203,7 +203,7 @@ Public Class SerialServer
         Else
             If tcpServer Is Nothing Then
                 Try
-                    If CType(NetworkHelper.IsNetworkConnect(serverAddress), Boolean) Then
+                    If NetworkHelper.IsNetworkConnect(serverAddress) Then
                         tcpServer = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
                         ' IPAddress.Parse takes only a literal IPv4 address here; a host name
                         ' throws, is caught, and leaves the link down.
