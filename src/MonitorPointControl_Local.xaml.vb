@@ -438,7 +438,7 @@ Public Class MonitorPointControl_Local
                                       msize_gridSensorsGroup.Width = grid_SensorGroup.mMinSize.Width
                                   Next
 
-                                  Dim bgrid As Integer = 0
+                                  Dim colorNumber As Integer = 0
                                   Dim g_SensorsGroup As Grid = TryCast(FindName("grid_SensorsGroup"), Grid)
                                   For m As Integer = 0 To g_SensorsGroup.Children.Count - 1
                                       Dim grid_SensorGroup As SensorGroupControl = g_SensorsGroup.Children(m)
@@ -448,11 +448,11 @@ Public Class MonitorPointControl_Local
                                           sensors.Add(grid_SensorControl)
                                           ' Title colours cycle through ColorArray, so with 5
                                           ' colours the sixth sensor reuses the first.
-                                          If bgrid > Colors.LightColors.ColorArray.Count - 1 Then
-                                              bgrid = 0
+                                          If colorNumber > Colors.LightColors.ColorArray.Count - 1 Then
+                                              colorNumber = 0
                                           End If
-                                          grid_SensorControl.mTitleBackgroundColor = Colors.LightColors.ColorArray(bgrid)
-                                          bgrid = bgrid + 1
+                                          grid_SensorControl.mTitleBackgroundColor = Colors.LightColors.ColorArray(colorNumber)
+                                          colorNumber = colorNumber + 1
                                       Next
                                   Next
                                   '计算控件最小值

@@ -138,10 +138,10 @@ Public Class SQLDataBase
                         Dim Info As MonitorPointModels.MonitorPoint.MonitorPointInforX = MonitorPointInforList(i)
                         ' allMPInfors is read once before the loop, so two list entries with the
                         ' same ID that is not yet in the table both take the insert branch.
-                        Dim Filelinfo As MonitorPointModels.MonitorPoint.MonitorPointInforX = allMPInfors.Find(Function(m) m.ID = Info.ID)
+                        Dim storedInfo As MonitorPointModels.MonitorPoint.MonitorPointInforX = allMPInfors.Find(Function(m) m.ID = Info.ID)
                         Dim cmd As SqlCommand = myConnect.CreateCommand()
 
-                        If Filelinfo Is Nothing Then       '没有找到，插入一条记录
+                        If storedInfo Is Nothing Then       '没有找到，插入一条记录
                             cmd.CommandText = $"insert into {DataBaseName}.dbo.DigitalFactorySettingsInfor values(@dfMonitorPointID,
                                                                                                                     @dfMonitorPointName,
                                                                                                                     @dfSettingsInfor)"
